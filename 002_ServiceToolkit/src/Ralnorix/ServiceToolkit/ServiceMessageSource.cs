@@ -1,0 +1,143 @@
+using System.Collections;
+using System;
+
+using Ralnorix.StateCoder;
+using System.Runtime.InteropServices;
+using System.Threading;
+
+namespace Ralnorix.ServiceToolkit
+{
+	internal class ServiceMessageSource: Ralnorix.StateCoder.IMessageSource, IDisposable
+	{
+        private Queue m_MessageQueue;
+        private ManualResetEvent m_WaitEvent;
+        private DateTime m_Expiration;
+
+		/// <summary>
+		/// Each new source adds itself to the module's list of sources, and Dispose removes it
+		/// again.
+		/// </summary>
+		public ServiceMessageSource()
+		{
+            unsafe
+            {
+                Module1._Module.m_MessageSources.Add(this);
+            }
+			m_MessageQueue = new Queue();
+			// A tick value of 0 is DateTime.MinValue.
+			DateTime expiration = new DateTime(0);
+			m_Expiration = expiration;
+			m_WaitEvent = new ManualResetEvent(false);
+		}
+
+
+		public virtual void Dispose()
+		{
+			// A null queue marks a source that is already disposed, so a second Dispose call does
+			// nothing.
+			if (m_MessageQueue != null)
+			{
+                unsafe
+                {
+                    Module1._Module.m_MessageSources.Remove(this);
+                }
+				m_MessageQueue = null;
+				if (m_WaitEvent != null)
+				{
+					try
+					{
+						m_WaitEvent.Close();
+					}
+					catch(Exception)
+					{
+					}
+				}
+			}
+		}
+
+
+		public virtual object RetrieveMessage()
+		{
+			Queue msgQueue = m_MessageQueue;
+
+			if (msgQueue == null)
+			{
+				return null;
+			}
+
+			// An empty or disposed queue returns null rather than blocking.
+			if (msgQueue.Count == 0)
+			{
+				return null;
+			}
+
+
+			object msg = (object)(m_MessageQueue.Dequeue());
+
+			// The signal stays set until the last message has been taken, so waiters wake only
+			// while work is queued.
+			if (m_MessageQueue.Count == 0)
+			{
+				m_WaitEvent.Reset();
+			}
+			return msg;
+		}
+
+
+		public virtual bool MessageReady
+		{
+			[return: MarshalAs(UnmanagedType.U1)]
+			get
+			{
+				// This throws NullReferenceException after Dispose, because m_MessageQueue is then
+				// null.
+				return (m_MessageQueue.Count > 0);
+			}
+		}
+
+		public virtual WaitHandle MessageReadySignal
+		{
+			get
+			{
+				return m_WaitEvent;
+			}
+		}
+
+		public virtual DateTime WaitExpiration
+		{
+			get
+			{
+				return m_Expiration;
+			}
+			set
+			{
+				m_Expiration = value;
+			}
+		}
+
+		public virtual Ralnorix.StateCoder.MessageSourceFlags Flags
+		{ 
+			get
+			{
+				return MessageSourceFlags.MessageSource;
+			}
+		}
+
+
+        /// <summary>
+        /// Messages sent to a disposed source are dropped without error.
+        /// </summary>
+        public void AddMessage(SCMessage newMessage)
+		{
+            Queue msgQueue = m_MessageQueue;
+
+            if (msgQueue != null)
+            {
+                msgQueue.Enqueue(newMessage);
+                // The event is set after the message is queued, so a woken waiter always finds at
+                // least one message.
+                m_WaitEvent.Set();
+            }
+		}
+	}
+}
