@@ -175,7 +175,7 @@ namespace lanviLor
         {
             // Only stop and shutdown requests reach the service, which matches the empty OnPause
             // and OnContinue.
-            return ServiceControls.StopAvailable | ServiceControls.PauseContinueNotAvailable | ServiceControls.ShutdownNotification;
+            return ServiceControls.svcStop | ServiceControls.svcShutdown;
         }
 
         void IlanviLorConfig.DefaultTimes(ref int DefaultStartTime, ref int DefaultStopTime, ref int DefaultPauseTime, ref int DefaultContinueTime)

@@ -295,8 +295,8 @@ namespace Ralnorix.ServiceToolkit
                             }
                             else
                             {
-                                // For example, 3 strings need 12 bytes for the pointer array.
-                                byteSize = (int) (lCount * 4);
+                                // One pointer per string, for example 3 strings need 24 bytes here.
+                                byteSize = (int) (lCount * sizeof(sbyte*));
                             }
                         }
 
@@ -477,7 +477,7 @@ namespace Ralnorix.ServiceToolkit
                 CServWindow pWindow;
                 unsafe
                 {
-                    pWindow = Module1._Module.m_pCServWindow;
+                    pWindow = Module1.m_pCServWindow;
                     // A negative argument means "use the stored m_Timeout"; zero stops the timer.
                     if (timeout < 0)
                     {

@@ -21,7 +21,7 @@ namespace Ralnorix.ServiceToolkit
 		{
             unsafe
             {
-                Module1._Module.m_MessageSources.Add(this);
+                Module1.m_MessageSources.Add(this);
             }
 			m_MessageQueue = new Queue();
 			// A tick value of 0 is DateTime.MinValue.
@@ -39,7 +39,7 @@ namespace Ralnorix.ServiceToolkit
 			{
                 unsafe
                 {
-                    Module1._Module.m_MessageSources.Remove(this);
+                    Module1.m_MessageSources.Remove(this);
                 }
 				m_MessageQueue = null;
 				if (m_WaitEvent != null)

@@ -1,0 +1,99 @@
+// Native types of the host image that Module1 names. The managed code only passes pointers to
+// them or reads them by byte offset, so each is declared opaque.
+internal struct HWND__ { }
+internal struct HMENU__ { }
+internal struct HICON__ { }
+internal struct HINSTANCE__ { }
+internal struct HKEY__ { }
+internal struct HRSRC__ { }
+internal struct HHOOK__ { }
+internal struct HWINSTA__ { }
+internal struct SC_HANDLE__ { }
+internal struct SERVICE_STATUS_HANDLE__ { }
+internal struct _SERVICE_STATUS { }
+internal struct _SERVICE_TABLE_ENTRYA { }
+internal struct _GUID { }
+internal struct IUnknown { }
+internal struct ITypeLib { }
+internal struct IStream { }
+internal struct IRegistrar { }
+internal struct tagMSG { }
+internal struct tagRECT { }
+internal struct tagWNDCLASSEXA { }
+internal struct tagSOLE_AUTHENTICATION_SERVICE { }
+internal struct _RTL_CRITICAL_SECTION { }
+internal struct _SYSTEMTIME { }
+internal struct _FILETIME { }
+internal struct _SYSTEM_INFO { }
+internal struct _SECURITY_ATTRIBUTES { }
+internal struct _OSVERSIONINFOA { }
+internal struct _EXPLICIT_ACCESS_A { }
+internal struct _EXCEPTION_POINTERS { }
+internal struct _ACL { }
+internal struct _s__ThrowInfo { }
+internal struct aq { }
+internal struct ar { }
+internal struct at { }
+internal struct au { }
+internal struct av { }
+internal struct aw { }
+internal struct ba { }
+internal struct dl { }
+internal struct dm { }
+internal struct CServiceModule { }
+internal struct ClientMonitor { }
+internal struct CryptClass { }
+internal struct ResourceBlob { }
+internal struct SimpleList { }
+internal struct CRunningService { }
+internal struct CComMyThreadAllocator { }
+internal struct LanguageSupport { }
+internal class ThisModule { }
+internal class Progress { internal enum State { } }
+internal enum __enative_startup_state { uninitialized }
+
+namespace b { }
+
+namespace ATL
+{
+    internal struct CAtlModule { }
+    internal struct CComApartment { }
+    internal struct CComAutoDeleteCriticalSection { }
+    internal struct CComBSTR { }
+    internal struct CComCriticalSection { }
+    internal struct CComModule { }
+    internal struct CComSafeDeleteCriticalSection { }
+    internal struct CComTypeInfoHolder { internal struct stringdispid { } }
+    internal struct CDynamicStdCallThunk { }
+    internal struct CRegKey { }
+    internal struct CSecurityDescriptor { }
+    internal struct CWindow { }
+    internal struct CWndProcThunk { }
+    internal struct _ATL_CATMAP_ENTRY { }
+    internal struct _ATL_COM_MODULE70 { }
+    internal struct _ATL_INTMAP_ENTRY { }
+    internal struct _ATL_MODULE70 { }
+    internal struct _ATL_OBJMAP_ENTRY30 { }
+    internal struct _ATL_REGMAP_ENTRY { }
+    internal struct _ATL_SAFE_ALLOCA_IMPL { internal struct cr { internal struct CAtlSafeAllocBufferNode { } } }
+    internal struct _ATL_WIN_MODULE70 { }
+    internal struct _AtlCreateWndData { }
+    internal struct _stdcallthunk { }
+    internal struct al { }
+    internal struct am { }
+    internal struct an { }
+    internal struct ax { }
+    internal struct ay { }
+    internal struct az { }
+    internal struct bb { }
+    internal struct ck { }
+    internal struct cl { }
+    internal struct cp { }
+    internal struct cs { }
+    internal struct ct { }
+    internal struct cu { }
+    internal struct db { }
+    internal struct de { }
+    internal struct df { }
+    internal struct dn { }
+}
