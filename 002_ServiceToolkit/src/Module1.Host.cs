@@ -319,16 +319,7 @@ internal partial class Module1
 			return 1;
 		}
 
-		try
-		{
-			RemotingConfiguration.Configure(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, false);
-		}
-		catch (RemotingException e)
-		{
-			TraceInfo("The remoting channel could not be configured: " + e.Message, 1);
-		}
-		TrackingServices.RegisterTrackingHandler(new ClientTracker());
-
+		StartRemoting();
 		if (command == "service")
 		{
 			void** table = stackalloc void*[4];
@@ -348,6 +339,23 @@ internal partial class Module1
 		}
 		WriteTheLog();
 		return *(int*)((long)_Module + 1664L);
+	}
+
+	/// <summary>
+	/// Opens the remoting channel that the host's .config names, for the objects the service
+	/// registers, and lets ClientTracker follow the client objects handed out.
+	/// </summary>
+	internal static void StartRemoting()
+	{
+		try
+		{
+			RemotingConfiguration.Configure(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, false);
+		}
+		catch (RemotingException e)
+		{
+			TraceInfo("The remoting channel could not be configured: " + e.Message, 1);
+		}
+		TrackingServices.RegisterTrackingHandler(new ClientTracker());
 	}
 
 	/// <summary>

@@ -62,6 +62,18 @@ Public Class SocketConnectionHolder
         m_handler = skt
     End Sub
 
+    ''' <summary>
+    ''' Sends the reply on a background thread through a clsBack, whose SendComplete takes this
+    ''' session out of BackThreadArray again.
+    ''' </summary>
+    Public Sub StartBackgroundSend()
+        backobj = New clsBack()
+        backobj.SetSocket(m_handler)
+        AddHandler backobj.SendComplete, AddressOf BackgroundSendComplete
+        backthreadobject = New Thread(AddressOf backobj.ExecuteBackground)
+        backthreadobject.Start()
+    End Sub
+
 #End Region
 
 #Region "Private and Protected Members"
