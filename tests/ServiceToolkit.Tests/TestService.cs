@@ -40,13 +40,18 @@ namespace ServiceToolkit.Tests
     /// </summary>
     public static class Host
     {
-        internal static unsafe Thread Start(IlanviLorice service, ServiceControls controls)
+        internal static unsafe Thread Start(IlanviLorice service, ServiceControls controls, IlanviLorConfig config = null, string parameter = null)
         {
-            Module1.InitModule("TestService", service, null);
-            Module1.m_Controls = (int)controls;
-            long argv = (long)Module1.afh(8u);
-            *(sbyte**)argv = (sbyte*)((long)Module1._Module + 68L);
-            Thread main = new Thread(() => Module1.ServiceMainThunk(1u, (sbyte**)argv));
+            Module1.InitModule("TestService", service, config);
+            if (config == null)
+            {
+                Module1.m_Controls = (int)controls;
+            }
+            long argv = (long)Module1.afh(16u);
+            ((sbyte**)argv)[0] = (sbyte*)((long)Module1._Module + 68L);
+            ((sbyte**)argv)[1] = Module1.GetFromBSTR(parameter);
+            uint argc = parameter == null ? 1u : 2u;
+            Thread main = new Thread(() => Module1.ServiceMainThunk(argc, (sbyte**)argv));
             main.Start();
             WaitFor(() => Module1.GetServiceMode() == 4);
             return main;
