@@ -390,7 +390,7 @@ internal partial class Module1
 		ReadServiceConfig(self, config);
 		string[] description = (config == null ? ServiceName : config.GetDescription()).Split('\0');
 		uint serviceType = 0x10u | (config != null && config.InteractWithDesktop() ? 0x100u : 0u);
-		string commandLine = "\"" + Assembly.GetEntryAssembly().Location + "\" \"" + assemblyPath + "\" -service" + (parameters == null ? "" : " " + parameters);
+		string commandLine = "\"" + typeof(Module1).Assembly.Location + "\" \"" + assemblyPath + "\" -service" + (parameters == null ? "" : " " + parameters);
 		sbyte* displayName = GetFromBSTR(description[0]);
 		sbyte* binaryPath = GetFromBSTR(commandLine);
 		SC_HANDLE__* manager = OpenSCManagerA(null, null, 983103u);
