@@ -292,10 +292,18 @@ internal partial class Module1
 		int first = 1;
 		sbyte* option = GetParsedCommandValue(parsed, 1);
 		sbyte* tokens = GetFromBSTR("-/");
+		// Anything else, such as an absolute path, is the first startup parameter.
 		if (option != null && FindOneOf(option, tokens) == option + 1)
 		{
 			command = Marshal.PtrToStringAnsi(new IntPtr(option + 1)).ToLowerInvariant();
-			first = 2;
+			if (command != "install" && command != "uninstall" && command != "service")
+			{
+				command = null;
+			}
+			else
+			{
+				first = 2;
+			}
 		}
 		string parameters = null;
 		for (int i = first; i < count; i++)
@@ -314,9 +322,6 @@ internal partial class Module1
 			m_Param = GetFromBSTR(parameters);
 			*(int*)((long)_Module + 1684L) = 1;
 			break;
-		default:
-			Console.Error.WriteLine("Unknown switch -" + command);
-			return 1;
 		}
 
 		StartRemoting();

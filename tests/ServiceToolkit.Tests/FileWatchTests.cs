@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Messaging;
 using System.Reflection;
+using System.Runtime.InteropServices;
 using System.Threading;
 using lanviLor;
 using Ralnorix.ServiceToolkit;
@@ -39,10 +40,10 @@ namespace ServiceToolkit.Tests
             return messages;
         }
 
-        /// <summary>
-        /// Mono's watcher reports a rename on disk as a deletion and a creation, so the rename is
-        /// raised on the watcher itself, as the runtime raises it on Windows.
-        /// </summary>
+        // Mono's File.Move links and unlinks, which a watcher sees as created and deleted.
+        [DllImport("libc")]
+        static extern int rename(string oldpath, string newpath);
+
         [Fact]
         public void WatchQueuesCreatedAndRenamedFiles()
         {
@@ -50,9 +51,9 @@ namespace ServiceToolkit.Tests
             clsFileWatch watch = new clsFileWatch("*.*", watched, NotifyFilters.FileName);
             watch.EnableFileWatch = true;
             File.WriteAllText(Path.Combine(watched, "a.txt"), "x");
-            Thread.Sleep(1500);
-            FileSystemWatcher watcher = (FileSystemWatcher)typeof(clsFileWatch).GetField("m_fwatch", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(watch);
-            typeof(FileSystemWatcher).GetMethod("OnRenamed", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(watcher, new object[] { new RenamedEventArgs(WatcherChangeTypes.Renamed, watched, "b.txt", "a.txt") });
+            Thread.Sleep(1000);
+            Assert.Equal(0, rename(Path.Combine(watched, "a.txt"), Path.Combine(watched, "b.txt")));
+            Thread.Sleep(1000);
             watch.EnableFileWatch = false;
             List<string> messages = Drain();
             Assert.Equal("File Created: Created: " + Path.Combine(watched, "a.txt"), messages[0]);
