@@ -23,15 +23,24 @@ internal partial class Module1
 		return s_LastError;
 	}
 
-	internal static string EventLogFile(string log)
+	/// <summary>
+	/// The folder a stand-in keeps its files in: the one the environment setting names, by
+	/// default ServiceToolkit/&lt;name&gt; under the temp folder.
+	/// </summary>
+	internal static string StandInFolder(string setting, string name)
 	{
-		string folder = Environment.GetEnvironmentVariable("SERVICETOOLKIT_EVENTLOG");
+		string folder = Environment.GetEnvironmentVariable(setting);
 		if (string.IsNullOrEmpty(folder))
 		{
-			folder = Path.Combine(Path.GetTempPath(), "ServiceToolkit", "EventLog");
+			folder = Path.Combine(Path.GetTempPath(), "ServiceToolkit", name);
 		}
 		Directory.CreateDirectory(folder);
-		return Path.Combine(folder, log + ".log");
+		return folder;
+	}
+
+	internal static string EventLogFile(string log)
+	{
+		return Path.Combine(StandInFolder("SERVICETOOLKIT_EVENTLOG", "EventLog"), log + ".log");
 	}
 
 	/// <summary>

@@ -21,13 +21,7 @@ internal partial class Module1
 
 	internal static string ServiceFile(string name)
 	{
-		string folder = Environment.GetEnvironmentVariable("SERVICETOOLKIT_SERVICES");
-		if (string.IsNullOrEmpty(folder))
-		{
-			folder = Path.Combine(Path.GetTempPath(), "ServiceToolkit", "Services");
-		}
-		Directory.CreateDirectory(folder);
-		return Path.Combine(folder, name + ".service");
+		return Path.Combine(StandInFolder("SERVICETOOLKIT_SERVICES", "Services"), name + ".service");
 	}
 
 	static unsafe SC_HANDLE__* ServiceHandle(string name)

@@ -26,7 +26,7 @@ namespace Ralnorix.ServiceToolkit
 			m_Message = m_Strings.GetString(number.ToString());
 			if (m_Message == null)
 			{
-				m_Message = System.Runtime.InteropServices.Marshal.GetExceptionForHR(number).Message;
+				m_Message = ((System.Exception) System.Runtime.InteropServices.Marshal.GetExceptionForHR(number) ?? new System.ComponentModel.Win32Exception(number)).Message;
 			}
 		}
 	}
