@@ -47,6 +47,7 @@ internal partial class CWaitClass: IDisposable
         m_WaitAll = bWaitAll;
         m_Timeout = timeout;
         m_Thread = new Thread (new ThreadStart (WaitThreadFunc));
+        m_Thread.IsBackground = true;
         // The id comes from a shared counter that is increased atomically, so concurrent callers
         // get distinct ids.
         m_WaitThread = (UInt32) (Interlocked.Increment (ref m_CurrentWaitThread));

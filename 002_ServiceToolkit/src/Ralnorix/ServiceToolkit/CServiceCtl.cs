@@ -230,6 +230,7 @@ namespace Ralnorix.ServiceToolkit
                 // The apartment is set before Start, because it cannot be changed once the thread
                 // is running.
                 Thrd.ApartmentState = ApartmentState.STA;
+                Thrd.IsBackground = true;
                 Thrd.Start();
             }
             finally
