@@ -233,6 +233,13 @@ internal partial class Module1
 			service.OnPowerRequest(ctl, eventType, eventData);
 			BroadcastServiceMessage(self, new SCMessage(SCMessageType.PowerRequest, eventType, eventData));
 			break;
+		case 14u:
+			if (eventType != 6 || !(service is IlanviLorice2))
+			{
+				return 120u;
+			}
+			((IlanviLorice2)service).OnLogout(ctl);
+			break;
 		default:
 			if (dwOpcode < 128u || dwOpcode > 255u)
 			{

@@ -102,6 +102,24 @@ namespace ServiceToolkit.Tests
             main.Join(5000);
         }
 
+        class LogoutService : TestService, IlanviLorice2
+        {
+            public void OnLogout(IdwServiceCtl c) { Calls.Add("OnLogout"); }
+        }
+
+        [Fact]
+        public unsafe void SessionChangeCallsOnLogoutOnlyForLogoff()
+        {
+            LogoutService service = new LogoutService();
+            Thread main = Host.Start(service, ServiceControls.svcStop);
+            Assert.Equal(120u, Module1.HandlerExThunk(14u, 5u, null, null));
+            Assert.Equal(0u, Module1.HandlerExThunk(14u, 6u, null, null));
+            Assert.Equal(new[] { "OnStart", "OnLogout" }, service.Calls.ToArray());
+            Assert.Equal(4, Module1.GetServiceMode());
+            Host.Control(1u);
+            main.Join(5000);
+        }
+
         [Fact]
         public unsafe void GetParsedCommandsSplitsQuotedArguments()
         {
