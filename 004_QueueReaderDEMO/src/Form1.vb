@@ -27,14 +27,14 @@ Public Class Form1
 
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        m_mq = New System.Messaging.MessageQueue(m_q_path)
+        ' Label and Body, shown in the list, are among the default properties read.
+        m_mq.MessageReadPropertyFilter.SetDefaults()
+
         If Not (System.Messaging.MessageQueue.Exists(m_q_path)) Then
             MessageBox.Show("The Specified Private Message Queue " & m_q_path & " does not exist", "Missing Queue")
             Exit Sub
         End If
-
-        m_mq = New System.Messaging.MessageQueue(m_q_path)
-        ' Label and Body, shown in the list, are among the default properties read.
-        m_mq.MessageReadPropertyFilter.SetDefaults()
 
         UpdateQueueList()
     End Sub
