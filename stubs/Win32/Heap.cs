@@ -1,6 +1,9 @@
 // Stand-in for the C runtime heap of the host image (operator new as afh and @new, delete, malloc,
 // free). The decompiled 32-bit code keeps pointers in 4-byte slots, so every block comes from one
-// region that mmap maps below 2 GB. Freed blocks are kept by size and handed out again.
+// region that mmap maps below 2 GB: it is asked for at an address hint below 2 GB, which x86-64
+// and aarch64 kernels both honour where that range is free (MAP_32BIT alone works on x86-64 only),
+// and a region that does not end below 2 GB counts as a failure. Freed blocks are kept by size and
+// handed out again.
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
@@ -10,8 +13,9 @@ internal partial class Module1
 	[DllImport("libc", EntryPoint = "mmap")]
 	static extern IntPtr LowMap(IntPtr addr, UIntPtr length, int prot, int flags, int fd, IntPtr offset);
 
-	// PROT_READ | PROT_WRITE; MAP_PRIVATE | MAP_ANONYMOUS | MAP_32BIT.
-	const int LowProtection = 3, LowFlags = 0x62, LowRegionSize = 64 << 20, LowHeader = 16;
+	// PROT_READ | PROT_WRITE; MAP_PRIVATE | MAP_ANONYMOUS | MAP_32BIT. The hint, 1.5 GB, lies above
+	// the range where x86-64 kernels put MAP_32BIT maps (Mono's own code among them).
+	const int LowProtection = 3, LowFlags = 0x62, LowRegionSize = 64 << 20, LowHeader = 16, LowHint = 0x60000000;
 	static long s_LowNext, s_LowEnd;
 	static readonly Dictionary<uint, Stack<long>> s_LowFree = new Dictionary<uint, Stack<long>>();
 
@@ -22,8 +26,10 @@ internal partial class Module1
 		{
 			if (s_LowEnd == 0)
 			{
-				s_LowNext = (long) LowMap(IntPtr.Zero, (UIntPtr) LowRegionSize, LowProtection, LowFlags, -1, IntPtr.Zero);
-				if (s_LowNext == -1)
+				// The kernel places the region at the hint where that range is free; a region
+				// placed elsewhere must still end below 2 GB.
+				s_LowNext = (long) LowMap((IntPtr) LowHint, (UIntPtr) LowRegionSize, LowProtection, LowFlags, -1, IntPtr.Zero);
+				if (s_LowNext == -1 || s_LowNext + LowRegionSize > 0x80000000L)
 				{
 					throw new OutOfMemoryException();
 				}
