@@ -743,8 +743,11 @@ internal partial class Module1
 	/// </summary>
 	internal unsafe static int ProbeComInit(CServiceModule* self)
 	{
-		CoInitialize(null);
-		CoUninitialize();
+		// A failed CoInitialize, for a thread already in another apartment, is not undone.
+		if (CoInitialize(null) >= 0)
+		{
+			CoUninitialize();
+		}
 		return 0;
 	}
 
@@ -823,8 +826,8 @@ internal partial class Module1
 
 	/// <summary>
 	/// Delivers the message to each client in the list. The count is read again on every pass, so
-	/// clients added during the loop are included. Any exception ends the loop silently, and the
-	/// remaining clients are skipped.
+	/// clients added during the loop are included. A client that throws, or is not a message
+	/// source, misses the message; the remaining clients still get it.
 	/// </summary>
 	internal unsafe static void BroadcastServiceMessage(CServiceModule* self, Ralnorix.ServiceToolkit.SCMessage newMessage)
 	{
@@ -838,7 +841,13 @@ internal partial class Module1
 				{
 					break;
 				}
-				(GetClientListRoot((av*)p)[num] as Ralnorix.ServiceToolkit.ServiceMessageSource).AddMessage(newMessage);
+				try
+				{
+					(GetClientListRoot((av*)p)[num] as Ralnorix.ServiceToolkit.ServiceMessageSource).AddMessage(newMessage);
+				}
+				catch (Exception)
+				{
+				}
 				num++;
 			}
 		}
@@ -2126,14 +2135,13 @@ internal partial class Module1
 			{
 				ptr3 = (sbyte*)((long)ptr3 + 1);
 				ch = *ptr3;
-				do
+				while (ch != 34 && ch != 0)
 				{
 					*ptr2 = ch;
 					ptr2 = (sbyte*)((long)ptr2 + 1);
 					ptr3 = (sbyte*)((long)ptr3 + 1);
 					ch = *ptr3;
 				}
-				while (ch != 34 && ch != 0);
 				// If the quote is never closed, the rest of the line is the last argument.
 				if (ch == 0)
 				{
@@ -2206,8 +2214,8 @@ internal partial class Module1
 	}
 
 	/// <summary>
-	/// Returns a new ANSI copy, or null for null or empty input. The buffer is sized by UTF-16
-	/// length, which fits only while each character converts to a single byte.
+	/// Returns a new ANSI copy, or null for null or empty input. The buffer is sized by the
+	/// converted length, so characters that take two bytes in ANSI fit too.
 	/// </summary>
 	internal unsafe static sbyte* GetFromBSTR(string SourceString)
 	{
@@ -2215,9 +2223,9 @@ internal partial class Module1
 		{
 			return null;
 		}
-		sbyte* ptr = (sbyte*)afh((uint)(SourceString.Length + 1));
 		IntPtr intPtr = Marshal.StringToHGlobalAnsi(SourceString);
 		void* ptr2 = intPtr.ToPointer();
+		sbyte* ptr = (sbyte*)afh((uint)(lstrlenA((sbyte*)ptr2) + 1));
 		lstrcpyA(ptr, (sbyte*)ptr2);
 		GlobalFree(ptr2);
 		if (*ptr == 0)

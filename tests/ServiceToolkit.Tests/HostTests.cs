@@ -129,6 +129,10 @@ namespace ServiceToolkit.Tests
             Assert.Equal("b c", Marshal.PtrToStringAnsi(new IntPtr(Module1.GetParsedCommandValue(parsed, 1))));
             Assert.Equal("d", Marshal.PtrToStringAnsi(new IntPtr(Module1.GetParsedCommandValue(parsed, 2))));
             Assert.True(Module1.GetParsedCommandValue(parsed, 3) == null);
+            // Empty quotes are an empty argument and leave the rest of the line alone.
+            parsed = Module1.GetParsedCommands(Module1.GetFromBSTR("\"\" b"), &count);
+            Assert.Equal(2, count);
+            Assert.Equal("b", Marshal.PtrToStringAnsi(new IntPtr(Module1.GetParsedCommandValue(parsed, 1))));
         }
     }
 }

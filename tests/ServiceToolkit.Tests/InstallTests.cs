@@ -14,7 +14,7 @@ namespace ServiceToolkit.Tests
         public bool InteractWithDesktop() { return true; }
         public bool AutoStart() { return true; }
         public string ServiceDependencies() { return "Alpha; Beta"; }
-        public string ServiceAccount() { return "svcuser"; }
+        public string ServiceAccount() { return "NT AUTHORITY\\Сетевая служба"; }
         public string ServiceAccountPassword() { return "secret"; }
         public ServiceControls ControlsAccepted() { return ServiceControls.svcStop; }
         public void DefaultTimes(ref int DefaultStartTime, ref int DefaultStopTime, ref int DefaultPauseTime, ref int DefaultContinueTime) { }
@@ -49,7 +49,7 @@ namespace ServiceToolkit.Tests
             Assert.Contains("StartType=2", entry);
             Assert.Contains("ErrorControl=0", entry);
             Assert.Contains("Dependencies=Alpha;Beta", entry);
-            Assert.Contains("ServiceStartName=svcuser", entry);
+            Assert.Contains("ServiceStartName=NT AUTHORITY\\Сетевая служба", entry);
             Assert.Contains(entry, l => l.StartsWith("BinaryPathName=") && l.EndsWith("\"/services/test.dll\" -service one two"));
             Assert.Equal(1, Module1.Install(Module1._Module, "/services/test.dll", null));
             Assert.Equal(0, Module1.Uninstall(Module1._Module));

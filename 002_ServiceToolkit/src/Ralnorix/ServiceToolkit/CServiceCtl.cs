@@ -131,8 +131,17 @@ namespace Ralnorix.ServiceToolkit
                 Wc = new CWaitClass();
 
                 // If StartWaitThread throws, for example on 64 or more handles, the CWaitClass
-                // created just above has already linked itself into Module1.m_WaitList.
-                Wc.StartWaitThread(WaitHandles, bWaitAll, Timeout);
+                // created just above has already linked itself into Module1.m_WaitList, so it is
+                // disposed, which unlinks it, before the error goes on.
+                try
+                {
+                    Wc.StartWaitThread(WaitHandles, bWaitAll, Timeout);
+                }
+                catch
+                {
+                    ((IDisposable) Wc).Dispose();
+                    throw;
+                }
                         
                 // The value returned is the CWaitClass sequence number from m_WaitThread, not a
                 // thread id from the operating system.

@@ -65,22 +65,27 @@ namespace Ralnorix.ServiceToolkit
 				return null;
 			}
 
-			// An empty or disposed queue returns null rather than blocking.
-			if (msgQueue.Count == 0)
+			// The queue is locked against AddMessage, so a message added while the last one is
+			// taken keeps the signal set.
+			lock (msgQueue)
 			{
-				return null;
+				// An empty or disposed queue returns null rather than blocking.
+				if (msgQueue.Count == 0)
+				{
+					return null;
+				}
+
+
+				object msg = (object)(msgQueue.Dequeue());
+
+				// The signal stays set until the last message has been taken, so waiters wake only
+				// while work is queued.
+				if (msgQueue.Count == 0)
+				{
+					m_WaitEvent.Reset();
+				}
+				return msg;
 			}
-
-
-			object msg = (object)(m_MessageQueue.Dequeue());
-
-			// The signal stays set until the last message has been taken, so waiters wake only
-			// while work is queued.
-			if (m_MessageQueue.Count == 0)
-			{
-				m_WaitEvent.Reset();
-			}
-			return msg;
 		}
 
 
@@ -133,10 +138,13 @@ namespace Ralnorix.ServiceToolkit
 
             if (msgQueue != null)
             {
-                msgQueue.Enqueue(newMessage);
-                // The event is set after the message is queued, so a woken waiter always finds at
-                // least one message.
-                m_WaitEvent.Set();
+                lock (msgQueue)
+                {
+                    msgQueue.Enqueue(newMessage);
+                    // The event is set after the message is queued, so a woken waiter always finds at
+                    // least one message.
+                    m_WaitEvent.Set();
+                }
             }
 		}
 	}
