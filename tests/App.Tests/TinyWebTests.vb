@@ -41,6 +41,18 @@ Public Class TinyWebTests
         back.ExecuteBackground()
         AssertReply(New IO.StreamReader(client.GetStream()).ReadToEnd())
         Assert.True(completed)
+
+        ' A peer that resets the connection before the reply still gets the socket closed and
+        ' the completion raised.
+        Dim reset As New TcpClient("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port)
+        Dim accepted As Socket = listener.AcceptSocket()
+        reset.LingerState = New LingerOption(True, 0)
+        reset.Close()
+        completed = False
+        back.SetSocket(accepted)
+        back.ExecuteBackground()
+        Assert.True(completed)
+        Assert.Throws(Of ObjectDisposedException)(Function() accepted.Available)
         listener.Stop()
     End Sub
 

@@ -55,6 +55,9 @@ int dwLogonType,
 int dwLogonProvider,
 ref IntPtr phToken);
 
+        [System.Runtime.InteropServices.DllImport("kernel32.dll")]
+        private static extern bool CloseHandle(IntPtr hObject);
+
         #endregion
 
         public string GetFileData(string user, string domain, string password)
@@ -101,24 +104,26 @@ ref IntPtr phToken);
 
                     // The file is opened while impersonating, so access is checked against the
                     // logged-on user's token, not the service account.
-                    System.IO.StreamReader objRW = new
-                     System.IO.StreamReader(Service.TESTDRIVE + @"\stest.txt");
-
-                    do
+                    using (System.IO.StreamReader objRW = new
+                     System.IO.StreamReader(Service.TESTDRIVE + @"\stest.txt"))
                     {
-                        pw = objRW.ReadLine();
-                        // Lines are concatenated with no separator. An empty file leaves strRtn
-                        // null.
-                        if (pw != null) strRtn += pw;
+                        do
+                        {
+                            pw = objRW.ReadLine();
+                            // Lines are concatenated with no separator. An empty file leaves strRtn
+                            // null.
+                            if (pw != null) strRtn += pw;
+                        }
+                        while (pw != null);
                     }
-                    while (pw != null);
 
                 }
                 finally
                 {
                     // Undo runs in finally so the thread returns to the service identity even if
-                    // opening or reading the file throws.
+                    // opening or reading the file throws; the logon token is closed after it.
                     ctx.Undo();
+                    CloseHandle(token);
                 }
                 return strRtn;
             }

@@ -22,9 +22,14 @@ Public Class clsBack
 
             If m_sockethandler.Connected Then
                 reply = System.Text.Encoding.ASCII.GetBytes(GetResponseData())
-                m_sockethandler.Send(reply, 0, reply.Length(), SocketFlags.None)
-                ' Shutdown before Close ends both directions once the reply has been sent.
-                m_sockethandler.Shutdown(SocketShutdown.Both)
+                ' A peer that has reset the connection makes Send or Shutdown throw; the socket is
+                ' closed all the same.
+                Try
+                    m_sockethandler.Send(reply, 0, reply.Length(), SocketFlags.None)
+                    ' Shutdown before Close ends both directions once the reply has been sent.
+                    m_sockethandler.Shutdown(SocketShutdown.Both)
+                Catch ex As SocketException
+                End Try
                 m_sockethandler.Close()
             End If
         End If
@@ -79,7 +84,9 @@ Public Class SocketConnectionHolder
 #Region "Private and Protected Members"
 
 Private Sub BackgroundSendComplete()
-    BackThreadArray.Remove(Me)
+    SyncLock BackThreadArray.SyncRoot
+        BackThreadArray.Remove(Me)
+    End SyncLock
 End Sub
 
 

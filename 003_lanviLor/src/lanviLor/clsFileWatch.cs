@@ -220,7 +220,7 @@ namespace lanviLor
                 try
                 {
                     //If the message queue doesn't exist, lets create it first
-                    MessageQueue.Create(m_q_path);
+                    MessageQueue.Create(m_q_path).Close();
 
                 }
                 catch (MessageQueueException)
