@@ -34,22 +34,27 @@ namespace Ralnorix.ServiceToolkit
 		public virtual void Dispose()
 		{
 			// A null queue marks a source that is already disposed, so a second Dispose call does
-			// nothing.
-			if (m_MessageQueue != null)
+			// nothing. The queue's lock keeps a RetrieveMessage or AddMessage under way from
+			// touching the event once it is closed.
+			Queue msgQueue = m_MessageQueue;
+			if (msgQueue != null)
 			{
                 unsafe
                 {
                     Module1.m_MessageSources.Remove(this);
                 }
-				m_MessageQueue = null;
-				if (m_WaitEvent != null)
+				lock (msgQueue)
 				{
-					try
+					m_MessageQueue = null;
+					if (m_WaitEvent != null)
 					{
-						m_WaitEvent.Close();
-					}
-					catch(Exception)
-					{
+						try
+						{
+							m_WaitEvent.Close();
+						}
+						catch(Exception)
+						{
+						}
 					}
 				}
 			}
@@ -70,7 +75,7 @@ namespace Ralnorix.ServiceToolkit
 			lock (msgQueue)
 			{
 				// An empty or disposed queue returns null rather than blocking.
-				if (msgQueue.Count == 0)
+				if (m_MessageQueue == null || msgQueue.Count == 0)
 				{
 					return null;
 				}
@@ -140,6 +145,10 @@ namespace Ralnorix.ServiceToolkit
             {
                 lock (msgQueue)
                 {
+                    if (m_MessageQueue == null)
+                    {
+                        return;
+                    }
                     msgQueue.Enqueue(newMessage);
                     // The event is set after the message is queued, so a woken waiter always finds at
                     // least one message.
