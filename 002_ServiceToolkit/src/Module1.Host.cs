@@ -25,11 +25,11 @@ internal partial class Module1
 	// Wait hints of the pending states, from IlanviLorConfig.DefaultTimes.
 	internal static int m_StartTime = 30000, m_StopTime = 30000, m_PauseTime = 30000, m_ContinueTime = 30000;
 
-	internal static unsafe ArrayList m_MessageSources => GetClientListRoot((av*)((long)_Module + 1772L));
+	internal static unsafe ArrayList m_MessageSources => GetClientListRoot((ClientListRoot*)((long)_Module + 1772L));
 
-	internal static unsafe IlanviLorice ServiceObject => GetEasyServiceRoot((aq*)((long)_Module + 1700L));
+	internal static unsafe IlanviLorice ServiceObject => GetEasyServiceRoot((EasyServiceRoot*)((long)_Module + 1700L));
 
-	internal static unsafe CServiceCtl ServiceCtl => GetServiceCtlRoot((ar*)((long)_Module + 1696L));
+	internal static unsafe CServiceCtl ServiceCtl => GetServiceCtlRoot((ServiceCtlRoot*)((long)_Module + 1696L));
 
 	internal static unsafe string ServiceName => Marshal.PtrToStringAnsi(new IntPtr((long)_Module + 68L));
 
@@ -101,11 +101,11 @@ internal partial class Module1
 		lstrcpyA((sbyte*)((long)_Module + 68L), ansiName);
 		delete(ansiName);
 		*(int*)((long)_Module + 1620L) = 3;
-		SetServiceCtlRoot(InitServiceCtlRoot((ar*)((long)_Module + 1696L)), new CServiceCtl());
-		SetEasyServiceRoot(InitEasyServiceRoot((aq*)((long)_Module + 1700L)), service);
-		SetObjectRoot(InitObjectRoot((dl*)((long)_Module + 1704L)), config);
-		InitSimulatorRoot((au*)((long)_Module + 1760L));
-		SetClientListRoot(InitClientListRoot((av*)((long)_Module + 1772L)), ArrayList.Synchronized(new ArrayList()));
+		SetServiceCtlRoot(InitServiceCtlRoot((ServiceCtlRoot*)((long)_Module + 1696L)), new CServiceCtl());
+		SetEasyServiceRoot(InitEasyServiceRoot((EasyServiceRoot*)((long)_Module + 1700L)), service);
+		SetObjectRoot(InitObjectRoot((ObjectRoot*)((long)_Module + 1704L)), config);
+		InitSimulatorRoot((SimulatorRoot*)((long)_Module + 1760L));
+		SetClientListRoot(InitClientListRoot((ClientListRoot*)((long)_Module + 1772L)), ArrayList.Synchronized(new ArrayList()));
 		m_Controls = (int)(config == null ? ServiceControls.svcStop : config.ControlsAccepted());
 		if (config != null)
 		{
@@ -377,7 +377,7 @@ internal partial class Module1
 	internal static unsafe void RunSimulator(CServiceModule* self, int argc, long parsed)
 	{
 		frmSimulator form = new frmSimulator();
-		SetSimulatorRoot((au*)((long)self + 1760L), form);
+		SetSimulatorRoot((SimulatorRoot*)((long)self + 1760L), form);
 		long argv = (long)afh((uint)((argc + 1) * sizeof(sbyte*)));
 		((sbyte**)argv)[0] = (sbyte*)((long)self + 68L);
 		for (int i = 1; i <= argc; i++)
@@ -398,7 +398,7 @@ internal partial class Module1
 			Console.WriteLine(ServiceName + " is already installed.");
 			return 1;
 		}
-		IlanviLorConfig config = GetObjectRoot((dl*)((long)self + 1704L)) as IlanviLorConfig;
+		IlanviLorConfig config = GetObjectRoot((ObjectRoot*)((long)self + 1704L)) as IlanviLorConfig;
 		ReadServiceConfig(self, config);
 		string[] description = (config == null ? ServiceName : config.GetDescription()).Split('\0');
 		uint serviceType = 0x10u | (config != null && config.InteractWithDesktop() ? 0x100u : 0u);

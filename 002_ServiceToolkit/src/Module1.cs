@@ -3,7 +3,6 @@ using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Security;
 using System.Threading;
-using b;
 using Microsoft.VisualC;
 
 internal partial class Module1
@@ -837,13 +836,13 @@ internal partial class Module1
 			while (true)
 			{
 				CServiceModule* p = (CServiceModule*)((long)self + 1772L);
-				if (num >= GetClientListRoot((av*)p).Count)
+				if (num >= GetClientListRoot((ClientListRoot*)p).Count)
 				{
 					break;
 				}
 				try
 				{
-					(GetClientListRoot((av*)p)[num] as Ralnorix.ServiceToolkit.ServiceMessageSource).AddMessage(newMessage);
+					(GetClientListRoot((ClientListRoot*)p)[num] as Ralnorix.ServiceToolkit.ServiceMessageSource).AddMessage(newMessage);
 				}
 				catch (Exception)
 				{
@@ -882,9 +881,9 @@ internal partial class Module1
 		*(int*)((long)self + 1672L) = 0;
 		*(int*)((long)self + 1676L) = 0;
 		CServiceModule* p = (CServiceModule*)((long)self + 1760L);
-		if (PeekSimulatorRoot((au*)p) != null)
+		if (PeekSimulatorRoot((SimulatorRoot*)p) != null)
 		{
-			GetSimulatorRoot((au*)p).UpdateStatus((int)dwState);
+			GetSimulatorRoot((SimulatorRoot*)p).UpdateStatus((int)dwState);
 		}
 		if (*(int*)((long)self + 1684L) != 0)
 		{
@@ -901,9 +900,9 @@ internal partial class Module1
 		*(int*)((long)self + 1672L) = 0;
 		*(int*)((long)self + 1676L) = (int)waithint;
 		CServiceModule* p = (CServiceModule*)((long)self + 1760L);
-		if (PeekSimulatorRoot((au*)p) != null)
+		if (PeekSimulatorRoot((SimulatorRoot*)p) != null)
 		{
-			GetSimulatorRoot((au*)p).UpdateStatus((int)dwState);
+			GetSimulatorRoot((SimulatorRoot*)p).UpdateStatus((int)dwState);
 		}
 		if (*(int*)((long)self + 1684L) != 0)
 		{
@@ -972,7 +971,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static aq* SetEasyServiceRoot(aq* self, Ralnorix.ServiceToolkit.IlanviLorice t)
+	internal unsafe static EasyServiceRoot* SetEasyServiceRoot(EasyServiceRoot* self, Ralnorix.ServiceToolkit.IlanviLorice t)
 	{
 		// Every Set/Get/Read/Peek pair below stores a GCHandle in the first 4 bytes. Init
 		// allocates it with a null target, Set replaces the target, and Free releases the handle
@@ -983,7 +982,7 @@ internal partial class Module1
 		return self;
 	}
 
-	internal unsafe static Ralnorix.ServiceToolkit.IlanviLorice GetEasyServiceRoot(aq* self)
+	internal unsafe static Ralnorix.ServiceToolkit.IlanviLorice GetEasyServiceRoot(EasyServiceRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -991,7 +990,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static ar* SetServiceCtlRoot(ar* self, Ralnorix.ServiceToolkit.CServiceCtl t)
+	internal unsafe static ServiceCtlRoot* SetServiceCtlRoot(ServiceCtlRoot* self, Ralnorix.ServiceToolkit.CServiceCtl t)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -999,7 +998,7 @@ internal partial class Module1
 		return self;
 	}
 
-	internal unsafe static Ralnorix.ServiceToolkit.CServiceCtl GetServiceCtlRoot(ar* self)
+	internal unsafe static Ralnorix.ServiceToolkit.CServiceCtl GetServiceCtlRoot(ServiceCtlRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1007,7 +1006,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static at* SetWaitClassRoot(at* self, CWaitClass t)
+	internal unsafe static WaitClassRoot* SetWaitClassRoot(WaitClassRoot* self, CWaitClass t)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1015,7 +1014,7 @@ internal partial class Module1
 		return self;
 	}
 
-	internal unsafe static CWaitClass GetWaitClassRoot(at* self)
+	internal unsafe static CWaitClass GetWaitClassRoot(WaitClassRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1023,7 +1022,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static au* SetSimulatorRoot(au* self, frmSimulator t)
+	internal unsafe static SimulatorRoot* SetSimulatorRoot(SimulatorRoot* self, frmSimulator t)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1031,14 +1030,14 @@ internal partial class Module1
 		return self;
 	}
 
-	internal unsafe static frmSimulator PeekSimulatorRoot(au* self)
+	internal unsafe static frmSimulator PeekSimulatorRoot(SimulatorRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
 		return (frmSimulator)gCHandle.Target;
 	}
 
-	internal unsafe static frmSimulator GetSimulatorRoot(au* self)
+	internal unsafe static frmSimulator GetSimulatorRoot(SimulatorRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1046,7 +1045,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static av* SetClientListRoot(av* self, global::System.Collections.ArrayList t)
+	internal unsafe static ClientListRoot* SetClientListRoot(ClientListRoot* self, global::System.Collections.ArrayList t)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1054,7 +1053,7 @@ internal partial class Module1
 		return self;
 	}
 
-	internal unsafe static global::System.Collections.ArrayList GetClientListRoot(av* self)
+	internal unsafe static global::System.Collections.ArrayList GetClientListRoot(ClientListRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1066,7 +1065,7 @@ internal partial class Module1
 		return null;
 	}
 
-	internal unsafe static int GetTypeInfoCount(aw* self, uint* pctinfo)
+	internal unsafe static int GetTypeInfoCount(DispatchImpl* self, uint* pctinfo)
 	{
 		*pctinfo = 1u;
 		return 0;
@@ -1134,11 +1133,11 @@ internal partial class Module1
 
 	internal unsafe static void DestroyRunningService(CRunningService* self)
 	{
-		FreeServiceClientRoot((ba*)((long)self + 16L));
+		FreeServiceClientRoot((ServiceClientRoot*)((long)self + 16L));
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static void FreeServiceClientRoot(ba* self)
+	internal unsafe static void FreeServiceClientRoot(ServiceClientRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1646,7 +1645,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static aq* InitEasyServiceRoot(aq* self)
+	internal unsafe static EasyServiceRoot* InitEasyServiceRoot(EasyServiceRoot* self)
 	{
 		IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)self = (int)intPtr.ToPointer();
@@ -1654,7 +1653,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static void FreeEasyServiceRoot(aq* self)
+	internal unsafe static void FreeEasyServiceRoot(EasyServiceRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1663,7 +1662,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static ar* InitServiceCtlRoot(ar* self)
+	internal unsafe static ServiceCtlRoot* InitServiceCtlRoot(ServiceCtlRoot* self)
 	{
 		IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)self = (int)intPtr.ToPointer();
@@ -1671,7 +1670,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static void FreeServiceCtlRoot(ar* self)
+	internal unsafe static void FreeServiceCtlRoot(ServiceCtlRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1680,7 +1679,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static at* InitWaitClassRoot(at* self)
+	internal unsafe static WaitClassRoot* InitWaitClassRoot(WaitClassRoot* self)
 	{
 		IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)self = (int)intPtr.ToPointer();
@@ -1688,7 +1687,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static void FreeWaitClassRoot(at* self)
+	internal unsafe static void FreeWaitClassRoot(WaitClassRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1697,7 +1696,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static dl* InitObjectRoot(dl* self)
+	internal unsafe static ObjectRoot* InitObjectRoot(ObjectRoot* self)
 	{
 		IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)self = (int)intPtr.ToPointer();
@@ -1705,7 +1704,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static void FreeObjectRoot(dl* self)
+	internal unsafe static void FreeObjectRoot(ObjectRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1714,7 +1713,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static au* InitSimulatorRoot(au* self)
+	internal unsafe static SimulatorRoot* InitSimulatorRoot(SimulatorRoot* self)
 	{
 		IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)self = (int)intPtr.ToPointer();
@@ -1722,7 +1721,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static void FreeSimulatorRoot(au* self)
+	internal unsafe static void FreeSimulatorRoot(SimulatorRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1731,7 +1730,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static dm* InitStringRoot(dm* self)
+	internal unsafe static StringRoot* InitStringRoot(StringRoot* self)
 	{
 		IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)self = (int)intPtr.ToPointer();
@@ -1739,7 +1738,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static void FreeStringRoot(dm* self)
+	internal unsafe static void FreeStringRoot(StringRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -1748,7 +1747,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static av* InitClientListRoot(av* self)
+	internal unsafe static ClientListRoot* InitClientListRoot(ClientListRoot* self)
 	{
 		IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)self = (int)intPtr.ToPointer();
@@ -1756,7 +1755,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static void FreeClientListRoot(av* self)
+	internal unsafe static void FreeClientListRoot(ClientListRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -2241,7 +2240,7 @@ internal partial class Module1
 	/// </summary>
 	internal unsafe static void HandleBrokenLink()
 	{
-		GetServiceCtlRoot((ar*)((long)_Module + 1696L)).SetTimerValue(0);
+		GetServiceCtlRoot((ServiceCtlRoot*)((long)_Module + 1696L)).SetTimerValue(0);
 		PostThreadMessageA((uint)(*(int*)((long)_Module + 1680L)), 18u, 0u, 0);
 	}
 
@@ -2289,21 +2288,21 @@ internal partial class Module1
 		TraceInfo(Marshal.PtrToStringAnsi(intPtr), level);
 	}
 
-	internal unsafe static Ralnorix.ServiceToolkit.IdwServiceClient GetServiceClientRoot(ba* self)
+	internal unsafe static Ralnorix.ServiceToolkit.IdwServiceClient GetServiceClientRoot(ServiceClientRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
 		return (Ralnorix.ServiceToolkit.IdwServiceClient)gCHandle.Target;
 	}
 
-	internal unsafe static object GetObjectRoot(dl* self)
+	internal unsafe static object GetObjectRoot(ObjectRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
 		return gCHandle.Target;
 	}
 
-	internal unsafe static string GetStringRoot(dm* self)
+	internal unsafe static string GetStringRoot(StringRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -2311,7 +2310,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static ba* InitServiceClientRoot(ba* self)
+	internal unsafe static ServiceClientRoot* InitServiceClientRoot(ServiceClientRoot* self)
 	{
 		IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)self = (int)intPtr.ToPointer();
@@ -2319,7 +2318,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static ba* SetServiceClientRoot(ba* self, Ralnorix.ServiceToolkit.IdwServiceClient t)
+	internal unsafe static ServiceClientRoot* SetServiceClientRoot(ServiceClientRoot* self, Ralnorix.ServiceToolkit.IdwServiceClient t)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -2327,7 +2326,7 @@ internal partial class Module1
 		return self;
 	}
 
-	internal unsafe static Ralnorix.ServiceToolkit.IdwServiceClient ReadServiceClientRoot(ba* self)
+	internal unsafe static Ralnorix.ServiceToolkit.IdwServiceClient ReadServiceClientRoot(ServiceClientRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -2359,7 +2358,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static dl* SetObjectRoot(dl* self, object t)
+	internal unsafe static ObjectRoot* SetObjectRoot(ObjectRoot* self, object t)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -2368,7 +2367,7 @@ internal partial class Module1
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
-	internal unsafe static dm* SetStringRoot(dm* self, string t)
+	internal unsafe static StringRoot* SetStringRoot(StringRoot* self, string t)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -2381,14 +2380,14 @@ internal partial class Module1
 		return KillTimer((HWND__*)(*(int*)self), nIDEvent);
 	}
 
-	internal unsafe static Ralnorix.ServiceToolkit.IlanviLorice ReadEasyServiceRoot(aq* self)
+	internal unsafe static Ralnorix.ServiceToolkit.IlanviLorice ReadEasyServiceRoot(EasyServiceRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
 		return (Ralnorix.ServiceToolkit.IlanviLorice)gCHandle.Target;
 	}
 
-	internal unsafe static Ralnorix.ServiceToolkit.CServiceCtl ReadServiceCtlRoot(ar* self)
+	internal unsafe static Ralnorix.ServiceToolkit.CServiceCtl ReadServiceCtlRoot(ServiceCtlRoot* self)
 	{
 		IntPtr intPtr = new IntPtr(*(int*)self);
 		GCHandle gCHandle = (GCHandle)intPtr;
@@ -2561,14 +2560,14 @@ internal partial class Module1
 
 	internal unsafe static void InitializeDefaultAppDomainStep(LanguageSupport* self)
 	{
-		SetStringRoot((dm*)self, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
+		SetStringRoot((StringRoot*)self, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
 		adt();
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
 	internal unsafe static void InitializeUninitializerStep(LanguageSupport* self)
 	{
-		SetStringRoot((dm*)self, "The C++ module failed to load during registration for the unload events.\n");
+		SetStringRoot((StringRoot*)self, "The C++ module failed to load during registration for the unload events.\n");
 		afm(new EventHandler(DomainUnload));
 	}
 
@@ -2648,7 +2647,7 @@ internal partial class Module1
 		try
 		{
 			// The message stored before each step is the one reported by afj if that step throws.
-			SetStringRoot((dm*)self, "The C++ module failed to load.\n");
+			SetStringRoot((StringRoot*)self, "The C++ module failed to load.\n");
 			global::System.Runtime.CompilerServices.RuntimeHelpers.PrepareConstrainedRegions();
 			try
 			{
@@ -2666,7 +2665,7 @@ internal partial class Module1
 			{
 				LanguageSupportCleanup(self, finallyException);
 			}
-			afj(GetStringRoot((dm*)self), finallyException);
+			afj(GetStringRoot((StringRoot*)self), finallyException);
 		}
 		catch
 		{
@@ -2674,19 +2673,19 @@ internal partial class Module1
 			{
 				LanguageSupportCleanup(self, null);
 			}
-			afj(GetStringRoot((dm*)self), null);
+			afj(GetStringRoot((StringRoot*)self), null);
 		}
 	}
 
 	internal unsafe static LanguageSupport* ConstructLanguageSupport(LanguageSupport* self)
 	{
-		InitStringRoot((dm*)self);
+		InitStringRoot((StringRoot*)self);
 		return self;
 	}
 
 	internal unsafe static void DestroyLanguageSupport(LanguageSupport* self)
 	{
-		FreeStringRoot((dm*)self);
+		FreeStringRoot((StringRoot*)self);
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]

@@ -31,15 +31,15 @@ internal struct _EXPLICIT_ACCESS_A { }
 internal struct _EXCEPTION_POINTERS { }
 internal struct _ACL { }
 internal struct _s__ThrowInfo { }
-internal struct aq { }
-internal struct ar { }
-internal struct at { }
-internal struct au { }
-internal struct av { }
-internal struct aw { }
-internal struct ba { }
-internal struct dl { }
-internal struct dm { }
+internal struct EasyServiceRoot { }
+internal struct ServiceCtlRoot { }
+internal struct WaitClassRoot { }
+internal struct SimulatorRoot { }
+internal struct ClientListRoot { }
+internal struct DispatchImpl { }
+internal struct ServiceClientRoot { }
+internal struct ObjectRoot { }
+internal struct StringRoot { }
 internal struct CServiceModule { }
 internal struct ClientMonitor { }
 internal struct CryptClass { }
@@ -51,8 +51,6 @@ internal struct LanguageSupport { }
 internal class ThisModule { }
 internal class Progress { internal enum State { } }
 internal enum __enative_startup_state { uninitialized }
-
-namespace b { }
 
 namespace ATL
 {
