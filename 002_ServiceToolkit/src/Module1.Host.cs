@@ -11,8 +11,8 @@ using System.Threading;
 using System.Windows.Forms;
 using Ralnorix.ServiceToolkit;
 
-// The host's start and the service's life cycle: the module block, the service main routine (to),
-// the control handler (tq) and the stop work (tn).
+// The host's start and the service's life cycle: the module block, the service main routine
+// (ServiceMain), the control handler (Handler) and the stop work (PerformStop).
 internal partial class Module1
 {
 	internal static readonly string[] StateNames = { "", "Stopped", "Start Pending", "Stop Pending", "Running", "Continue Pending", "Pause Pending", "Paused" };
@@ -77,7 +77,7 @@ internal partial class Module1
 			return null;
 		}
 		string block = string.Join("\0", names) + "\0\0";
-		sbyte* ptr = (sbyte*)afh((uint)block.Length);
+		sbyte* ptr = (sbyte*)@new((uint)block.Length);
 		for (int i = 0; i < block.Length; i++)
 		{
 			ptr[i] = (sbyte)block[i];
@@ -87,7 +87,7 @@ internal partial class Module1
 
 	internal static unsafe void NotifyService(CServiceModule* self, uint dwOpcode, uint dwEventType, int lpEventData, int lpContext)
 	{
-		tq(self, dwOpcode, dwEventType, (void*)lpEventData, (void*)lpContext);
+		Handler(self, dwOpcode, dwEventType, (void*)lpEventData, (void*)lpContext);
 	}
 
 	/// <summary>
@@ -96,7 +96,7 @@ internal partial class Module1
 	/// </summary>
 	internal static unsafe void InitModule(string name, IlanviLorice service, IlanviLorConfig config)
 	{
-		_Module = (CServiceModule*)afh(1800u);
+		_Module = (CServiceModule*)@new(1800u);
 		sbyte* ansiName = GetFromBSTR(name);
 		lstrcpyA((sbyte*)((long)_Module + 68L), ansiName);
 		delete(ansiName);
@@ -117,7 +117,7 @@ internal partial class Module1
 	/// The service main routine: runs the service from Start Pending to Running, pumps the
 	/// service thread's messages until WM_QUIT, then ends in Stopped.
 	/// </summary>
-	internal static unsafe void to(CServiceModule* self, uint dwArgc, sbyte** lpszArgv)
+	internal static unsafe void ServiceMain(CServiceModule* self, uint dwArgc, sbyte** lpszArgv)
 	{
 		string parameters = null;
 		for (uint i = 1; i < dwArgc; i++)
@@ -159,7 +159,7 @@ internal partial class Module1
 	/// The control handler. A control the service does not accept changes nothing and returns
 	/// ERROR_CALL_NOT_IMPLEMENTED.
 	/// </summary>
-	internal static unsafe uint tq(CServiceModule* self, uint dwOpcode, uint dwEventType, void* lpEventData, void* lpContext)
+	internal static unsafe uint Handler(CServiceModule* self, uint dwOpcode, uint dwEventType, void* lpEventData, void* lpContext)
 	{
 		IlanviLorice service = ServiceObject;
 		CServiceCtl ctl = ServiceCtl;
@@ -255,7 +255,7 @@ internal partial class Module1
 	/// <summary>
 	/// The stop work that HandlerThreadFunc runs: OnShutdown for a shutdown, OnStop otherwise.
 	/// </summary>
-	internal static unsafe void tn(CServiceModule* self)
+	internal static unsafe void PerformStop(CServiceModule* self)
 	{
 		if (m_StopControl == 5u)
 		{
@@ -378,7 +378,7 @@ internal partial class Module1
 	{
 		frmSimulator form = new frmSimulator();
 		SetSimulatorRoot((SimulatorRoot*)((long)self + 1760L), form);
-		long argv = (long)afh((uint)((argc + 1) * sizeof(sbyte*)));
+		long argv = (long)@new((uint)((argc + 1) * sizeof(sbyte*)));
 		((sbyte**)argv)[0] = (sbyte*)((long)self + 68L);
 		for (int i = 1; i <= argc; i++)
 		{

@@ -857,17 +857,17 @@ internal partial class Module1
 
 	internal unsafe static void ServiceMainThunk(uint dwArgc, sbyte** lpszArgv)
 	{
-		to(_Module, dwArgc, lpszArgv);
+		ServiceMain(_Module, dwArgc, lpszArgv);
 	}
 
 	internal unsafe static void HandlerThunk(uint dwOpcode)
 	{
-		tq(_Module, dwOpcode, 0u, null, null);
+		Handler(_Module, dwOpcode, 0u, null, null);
 	}
 
 	internal unsafe static uint HandlerExThunk(uint dwOpcode, uint dwEventType, void* lpEventData, void* lpContext)
 	{
-		return tq(_Module, dwOpcode, dwEventType, lpEventData, lpContext);
+		return Handler(_Module, dwOpcode, dwEventType, lpEventData, lpContext);
 	}
 
 	/// <summary>
@@ -951,7 +951,7 @@ internal partial class Module1
 	internal unsafe static uint HandlerThreadFunc(void* lpParam)
 	{
 		CoInitialize(null);
-		tn(_Module);
+		PerformStop(_Module);
 		CoUninitialize();
 		PostThreadMessageA((uint)lpParam, 18u, 0u, 0);
 		return 0u;
@@ -2122,7 +2122,7 @@ internal partial class Module1
 	internal unsafe static sbyte* GetParsedCommands(sbyte* lpCmdLine, int* Length)
 	{
 		int num = 0;
-		sbyte* ptr = (sbyte*)afh((uint)(lstrlenA(lpCmdLine) + 2));
+		sbyte* ptr = (sbyte*)@new((uint)(lstrlenA(lpCmdLine) + 2));
 		sbyte* ptr2 = ptr;
 		sbyte* ptr3 = lpCmdLine;
 		while (*ptr3 != 0)
@@ -2224,7 +2224,7 @@ internal partial class Module1
 		}
 		IntPtr intPtr = Marshal.StringToHGlobalAnsi(SourceString);
 		void* ptr2 = intPtr.ToPointer();
-		sbyte* ptr = (sbyte*)afh((uint)(lstrlenA((sbyte*)ptr2) + 1));
+		sbyte* ptr = (sbyte*)@new((uint)(lstrlenA((sbyte*)ptr2) + 1));
 		lstrcpyA(ptr, (sbyte*)ptr2);
 		GlobalFree(ptr2);
 		if (*ptr == 0)

@@ -1,4 +1,4 @@
-// Stand-in for the C runtime heap of the host image (operator new as afh and @new, delete, malloc,
+// Stand-in for the C runtime heap of the host image (operator new, delete, malloc,
 // free). The decompiled 32-bit code keeps pointers in 4-byte slots, so every block comes from one
 // region that mmap maps below 2 GB: it is asked for at an address hint below 2 GB, which x86-64
 // and aarch64 kernels both honour where that range is free (MAP_32BIT alone works on x86-64 only),
@@ -76,8 +76,6 @@ internal partial class Module1
 			free.Push((long) p);
 		}
 	}
-
-	public static unsafe void* afh(uint p0) { return LowAlloc(p0); }
 
 	public static unsafe void* @new(uint p0) { return LowAlloc(p0); }
 

@@ -47,7 +47,7 @@ namespace ServiceToolkit.Tests
             {
                 Module1.m_Controls = (int)controls;
             }
-            long argv = (long)Module1.afh(16u);
+            long argv = (long)Module1.@new(16u);
             ((sbyte**)argv)[0] = (sbyte*)((long)Module1._Module + 68L);
             ((sbyte**)argv)[1] = Module1.GetFromBSTR(parameter);
             uint argc = parameter == null ? 1u : 2u;
@@ -59,7 +59,7 @@ namespace ServiceToolkit.Tests
 
         internal static unsafe uint Control(uint code)
         {
-            return Module1.tq(Module1._Module, code, 0u, null, null);
+            return Module1.Handler(Module1._Module, code, 0u, null, null);
         }
 
         internal static void WaitFor(Func<bool> condition)
