@@ -3,7 +3,7 @@ using System.Runtime.CompilerServices;
 using System.Security;
 
 // The fields of the host image that Module1.cs reads and writes, and the image's own native
-// functions that it calls and that nothing here runs (declared the way Module1.cs declares afe).
+// functions that it calls and that nothing here runs (declared the way Module1.cs declares AllocStdCallThunk).
 internal partial class Module1
 {
 	internal static unsafe CServiceModule* _Module;
@@ -26,39 +26,39 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void zs(ATL.ck* p0);
+	public static extern unsafe void ConstructWindowImplBase(ATL.ck* p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void abg(ClientMonitor* p0);
+	public static extern unsafe void DestroyClientMonitor(ClientMonitor* p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe int vb(int p0, _GUID* p1, void** p2);
+	public static extern unsafe int CreateInstance(int p0, _GUID* p1, void** p2);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void ux(ATL.ax* p0);
+	public static extern unsafe void DestroyComObject(ATL.ax* p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe int wf(ATL.CComTypeInfoHolder* p0, uint p1);
+	public static extern unsafe int LoadTypeInfo(ATL.CComTypeInfoHolder* p0, uint p1);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void xn(int p0);
+	public static extern void AtlThrow(int p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void wq(ATL.am* p0, int p1);
+	public static extern unsafe void AssignComPtrBase(ATL.am* p0, int p1);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void wo(ATL.am* p0);
+	public static extern unsafe void ReleaseComPtr(ATL.am* p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void ws(ATL.an* p0);
+	public static extern unsafe void ReleaseComQIPtr(ATL.an* p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
@@ -66,11 +66,11 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void xr(ATL.CAtlModule* p0);
+	public static extern unsafe void DestroyAtlModule(ATL.CAtlModule* p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe int yi(ATL.CAtlModule* p0, ushort p1, int p2, ATL._ATL_REGMAP_ENTRY* p3);
+	public static extern unsafe int UpdateRegistryFromResourceD(ATL.CAtlModule* p0, ushort p1, int p2, ATL._ATL_REGMAP_ENTRY* p3);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
@@ -78,27 +78,27 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe int yl(ATL.CAtlModule* p0, sbyte* p1, int p2, ATL._ATL_REGMAP_ENTRY* p3);
+	public static extern unsafe int UpdateRegistryFromResourceD(ATL.CAtlModule* p0, sbyte* p1, int p2, ATL._ATL_REGMAP_ENTRY* p3);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe int xo(ATL.CComModule* p0, ATL._ATL_OBJMAP_ENTRY30* p1, HINSTANCE__* p2, _GUID* p3);
+	public static extern unsafe int ModuleInit(ATL.CComModule* p0, ATL._ATL_OBJMAP_ENTRY30* p1, HINSTANCE__* p2, _GUID* p3);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void xq(ATL.CComModule* p0);
+	public static extern unsafe void ModuleTerm(ATL.CComModule* p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe uint ys(ATL.CComApartment* p0);
+	public static extern unsafe uint ApartmentRun(ATL.CComApartment* p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void abc(SimpleList* p0, void* p1);
+	public static extern unsafe void SimpleListAdd(SimpleList* p0, void* p1);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void abd(SimpleList* p0, void* p1);
+	public static extern unsafe void SimpleListRemove(SimpleList* p0, void* p1);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
@@ -126,7 +126,7 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void adt();
+	public static extern void InitializeDefaultAppDomain();
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
@@ -138,15 +138,15 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void aes(object p0);
+	public static extern void SetLockObject(object p0);
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern object aet();
+	public static extern object GetLockObject();
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void aeu();
+	public static extern void FreeLockHandle();
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]

@@ -105,7 +105,7 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void* afe();
+	public static extern unsafe void* AllocStdCallThunk();
 
 	[DllImport("kernel32.dll", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
@@ -279,7 +279,7 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void aff(void* p0);
+	public static extern unsafe void FreeStdCallThunk(void* p0);
 
 	[DllImport("MSVCR80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
@@ -691,12 +691,12 @@ internal partial class Module1
 	[DllImport("MSVCR80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void afj(string p0, Exception p1);
+	public static extern void ThrowModuleLoadException(string p0, Exception p1);
 
 	[DllImport("MSVCR80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void afj(string p0);
+	public static extern void ThrowModuleLoadException(string p0);
 
 	[DllImport("MSVCR80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
@@ -706,12 +706,12 @@ internal partial class Module1
 	[DllImport("MSVCR80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void afl(Exception p0, Exception p1);
+	public static extern void ThrowNestedModuleLoadException(Exception p0, Exception p1);
 
 	[DllImport("MSVCR80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void afm(EventHandler p0);
+	public static extern void RegisterModuleUninitializer(EventHandler p0);
 
 	[DllImport("MSVCR80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
@@ -935,7 +935,7 @@ internal partial class Module1
 
 	internal unsafe static ATL.al* ConstructWindowImpl(ATL.al* self)
 	{
-		zs((ATL.ck*)self);
+		ConstructWindowImplBase((ATL.ck*)self);
 		return self;
 	}
 
@@ -962,7 +962,7 @@ internal partial class Module1
 	/// </summary>
 	internal unsafe static void* ClientMonitorDeletingDestructor(ClientMonitor* self, uint flags)
 	{
-		abg(self);
+		DestroyClientMonitor(self);
 		if ((flags & 1) != 0)
 		{
 			delete(self);
@@ -1086,7 +1086,7 @@ internal partial class Module1
 			}
 			return -2147467261;
 		}
-		return vb(0, riid, ppv);
+		return CreateInstance(0, riid, ppv);
 	}
 
 	internal unsafe static uint ComObjectAddRef(ATL.ax* self)
@@ -1103,7 +1103,7 @@ internal partial class Module1
 		uint num = (uint)InterlockedDecrement((int*)((long)self + 4L));
 		if (num == 0 && self != null)
 		{
-			ux(self);
+			DestroyComObject(self);
 			delete(self);
 		}
 		return num;
@@ -1181,7 +1181,7 @@ internal partial class Module1
 	{
 		if (*(int*)self == 0)
 		{
-			void* ptr = afe();
+			void* ptr = AllocStdCallThunk();
 			if ((*(int*)self = (int)ptr) == 0)
 			{
 				return 0;
@@ -1301,7 +1301,8 @@ internal partial class Module1
 	}
 
 	/// <summary>
-	/// Same overflow rule as AddChecked, but throws the HRESULT through xn instead of returning it.
+	/// Same overflow rule as AddChecked, but throws the HRESULT through AtlThrow instead of
+	/// returning it.
 	/// </summary>
 	internal static uint AddOrThrow(uint tLeft, uint tRight)
 	{
@@ -1312,7 +1313,7 @@ internal partial class Module1
 		}
 		else
 		{
-			xn(-2147024809);
+			AtlThrow(-2147024809);
 		}
 		return result;
 	}
@@ -1320,18 +1321,18 @@ internal partial class Module1
 	[global::System.Runtime.CompilerServices.SpecialName]
 	internal unsafe static ATL.cs* AssignComPtr(ATL.cs* self, ATL.cs* lp)
 	{
-		wq((ATL.am*)self, *(int*)lp);
+		AssignComPtrBase((ATL.am*)self, *(int*)lp);
 		return self;
 	}
 
 	internal unsafe static void DestroyComPtr(ATL.cs* self)
 	{
-		wo((ATL.am*)self);
+		ReleaseComPtr((ATL.am*)self);
 	}
 
 	internal unsafe static void DestroyComQIPtr(ATL.ct* self)
 	{
-		ws((ATL.an*)self);
+		ReleaseComQIPtr((ATL.an*)self);
 	}
 
 	internal unsafe static void FreeStringDispId(ATL.CComTypeInfoHolder.stringdispid* self)
@@ -1390,14 +1391,14 @@ internal partial class Module1
 		case 80:
 			break;
 		case 12:
-			xn(-2147024882);
+			AtlThrow(-2147024882);
 			break;
 		case 22:
 		case 34:
-			xn(-2147024809);
+			AtlThrow(-2147024809);
 			break;
 		default:
-			xn(-2147467259);
+			AtlThrow(-2147467259);
 			break;
 		}
 		return nError;
@@ -1437,7 +1438,7 @@ internal partial class Module1
 			// move the buffer and leave t dangling before it is copied.
 			if ((nuint)t >= num3 && (nuint)t < (uint)((num2 << 1) + num3))
 			{
-				xn(-2147467259);
+				AtlThrow(-2147467259);
 			}
 			int num4;
 			if (num2 == 0)
@@ -1565,7 +1566,7 @@ internal partial class Module1
 
 	internal unsafe static void DestroyModuleDb(ATL.db* self)
 	{
-		xr((ATL.CAtlModule*)self);
+		DestroyAtlModule((ATL.CAtlModule*)self);
 	}
 
 	internal unsafe static int ModuleLock(ATL.CAtlModule* self)
@@ -1580,7 +1581,7 @@ internal partial class Module1
 
 	internal unsafe static int UpdateRegistryFromResource(ATL.CComModule* self, uint nResID, int bRegister, ATL._ATL_REGMAP_ENTRY* pMapEntries)
 	{
-		return yi((ATL.CAtlModule*)self, (ushort)nResID, bRegister, pMapEntries);
+		return UpdateRegistryFromResourceD((ATL.CAtlModule*)self, (ushort)nResID, bRegister, pMapEntries);
 	}
 
 	internal unsafe static void DestroyModuleDe(ATL.de* self)
@@ -1590,7 +1591,7 @@ internal partial class Module1
 
 	internal unsafe static int UpdateRegistryFromResource(ATL.CComModule* self, sbyte* lpszRes, int bRegister, ATL._ATL_REGMAP_ENTRY* pMapEntries)
 	{
-		return yl((ATL.CAtlModule*)self, lpszRes, bRegister, pMapEntries);
+		return UpdateRegistryFromResourceD((ATL.CAtlModule*)self, lpszRes, bRegister, pMapEntries);
 	}
 
 	internal unsafe static int UpdateRegistryFromResourceS(ATL.CComModule* self, uint nResID, int bRegister, ATL._ATL_REGMAP_ENTRY* pMapEntries)
@@ -1604,8 +1605,8 @@ internal partial class Module1
 	}
 
 	/// <summary>
-	/// Reason 1 is process attach and 0 is detach. A failed init is cleaned up with xq and reported
-	/// as 0 so loading fails.
+	/// Reason 1 is process attach and 0 is detach. A failed init is cleaned up with ModuleTerm and
+	/// reported as 0 so loading fails.
 	/// </summary>
 	internal unsafe static int DllMainHandler(ATL.CComModule* self, HINSTANCE__* hInstance, uint dwReason, void* reserved, ATL._ATL_OBJMAP_ENTRY30* pObjMap, _GUID* pLibID)
 	{
@@ -1615,15 +1616,15 @@ internal partial class Module1
 			{
 				return 0;
 			}
-			if (xo(self, pObjMap, hInstance, pLibID) < 0)
+			if (ModuleInit(self, pObjMap, hInstance, pLibID) < 0)
 			{
-				xq(self);
+				ModuleTerm(self);
 				return 0;
 			}
 		}
 		else if (dwReason == 0)
 		{
-			xq(self);
+			ModuleTerm(self);
 		}
 		return 1;
 	}
@@ -1639,9 +1640,9 @@ internal partial class Module1
 	{
 		if (pv == null)
 		{
-			xn(-2147467259);
+			AtlThrow(-2147467259);
 		}
-		return ys((ATL.CComApartment*)pv);
+		return ApartmentRun((ATL.CComApartment*)pv);
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
@@ -1773,7 +1774,7 @@ internal partial class Module1
 		uint num = (uint)(*(int*)((long)self + 12L));
 		if (num != 0)
 		{
-			aff((void*)num);
+			FreeStdCallThunk((void*)num);
 		}
 	}
 
@@ -1954,7 +1955,7 @@ internal partial class Module1
 	{
 		if (pszValue == null)
 		{
-			xn(-2147467259);
+			AtlThrow(-2147467259);
 		}
 		return RegSetValueExA((HKEY__*)(*(int*)self), pszValueName, 0u, dwType, (byte*)pszValue, (uint)(lstrlenA(pszValue) + 1));
 	}
@@ -2047,13 +2048,13 @@ internal partial class Module1
 	internal unsafe static void AddToCurrentList(ClientMonitor* self, void* ptr)
 	{
 		short num = GetApartmentIndex(self);
-		abc((SimpleList*)(num * 12 + *(int*)self), ptr);
+		SimpleListAdd((SimpleList*)(num * 12 + *(int*)self), ptr);
 	}
 
 	internal unsafe static void RemoveFromCurrentList(ClientMonitor* self, void* ptr)
 	{
 		short num = GetApartmentIndex(self);
-		abd((SimpleList*)(num * 12 + *(int*)self), ptr);
+		SimpleListRemove((SimpleList*)(num * 12 + *(int*)self), ptr);
 	}
 
 	/// <summary>
@@ -2341,7 +2342,7 @@ internal partial class Module1
 		int result = 0;
 		if (*(int*)((long)self + 12L) == 0 || *(int*)((long)self + 20L) == 0)
 		{
-			result = wf(self, lcid);
+			result = LoadTypeInfo(self, lcid);
 		}
 		return result;
 	}
@@ -2561,14 +2562,14 @@ internal partial class Module1
 	internal unsafe static void InitializeDefaultAppDomainStep(LanguageSupport* self)
 	{
 		SetStringRoot((StringRoot*)self, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
-		adt();
+		InitializeDefaultAppDomain();
 	}
 
 	[global::System.Diagnostics.DebuggerStepThrough]
 	internal unsafe static void InitializeUninitializerStep(LanguageSupport* self)
 	{
 		SetStringRoot((StringRoot*)self, "The C++ module failed to load during registration for the unload events.\n");
-		afm(new EventHandler(DomainUnload));
+		RegisterModuleUninitializer(new EventHandler(DomainUnload));
 	}
 
 	internal static void InvokeAppExitCallback()
@@ -2626,11 +2627,11 @@ internal partial class Module1
 		}
 		catch (Exception finallyException)
 		{
-			afl(innerException, finallyException);
+			ThrowNestedModuleLoadException(innerException, finallyException);
 		}
 		catch
 		{
-			afl(innerException, null);
+			ThrowNestedModuleLoadException(innerException, null);
 		}
 	}
 
@@ -2646,7 +2647,8 @@ internal partial class Module1
 		global::System.Runtime.CompilerServices.RuntimeHelpers.PrepareConstrainedRegions();
 		try
 		{
-			// The message stored before each step is the one reported by afj if that step throws.
+			// The message stored before each step is the one reported by ThrowModuleLoadException
+			// if that step throws.
 			SetStringRoot((StringRoot*)self, "The C++ module failed to load.\n");
 			global::System.Runtime.CompilerServices.RuntimeHelpers.PrepareConstrainedRegions();
 			try
@@ -2665,7 +2667,7 @@ internal partial class Module1
 			{
 				LanguageSupportCleanup(self, finallyException);
 			}
-			afj(GetStringRoot((StringRoot*)self), finallyException);
+			ThrowModuleLoadException(GetStringRoot((StringRoot*)self), finallyException);
 		}
 		catch
 		{
@@ -2673,7 +2675,7 @@ internal partial class Module1
 			{
 				LanguageSupportCleanup(self, null);
 			}
-			afj(GetStringRoot((StringRoot*)self), null);
+			ThrowModuleLoadException(GetStringRoot((StringRoot*)self), null);
 		}
 	}
 
@@ -2703,7 +2705,7 @@ internal partial class Module1
 	[return: MarshalAs(UnmanagedType.U1)]
 	internal static bool IsLockInitialized()
 	{
-		return aet() != null;
+		return GetLockObject() != null;
 	}
 
 	/// <summary>
@@ -2717,7 +2719,7 @@ internal partial class Module1
 		{
 			object obj = new object();
 			lockHandle = (void*)0;
-			aes(obj);
+			SetLockObject(obj);
 			lockRefCount = 0;
 		}
 		lockRefCount++;
@@ -2730,7 +2732,7 @@ internal partial class Module1
 		bool result = false;
 		if (IsLockInitialized())
 		{
-			Monitor.Enter(aet());
+			Monitor.Enter(GetLockObject());
 			result = true;
 		}
 		return result;
@@ -2743,7 +2745,7 @@ internal partial class Module1
 		bool result = false;
 		if (IsLockInitialized())
 		{
-			Monitor.Exit(aet());
+			Monitor.Exit(GetLockObject());
 			result = true;
 		}
 		return result;
@@ -2758,7 +2760,7 @@ internal partial class Module1
 	}
 
 	/// <summary>
-	/// When the last reference is dropped, aeu runs. Calls must balance InitializeLock.
+	/// When the last reference is dropped, FreeLockHandle runs. Calls must balance InitializeLock.
 	/// </summary>
 	[global::System.Diagnostics.DebuggerStepThrough]
 	internal static void ReleaseLock()
@@ -2766,7 +2768,7 @@ internal partial class Module1
 		lockRefCount--;
 		if (lockRefCount == 0)
 		{
-			aeu();
+			FreeLockHandle();
 		}
 	}
 
