@@ -1536,7 +1536,7 @@ internal partial class Module1
 
 	/// <summary>
 	/// The module size field at +4 is set to 36 only if the critical section was created. On
-	/// failure ky is set, and DllMainHandler then refuses process attach.
+	/// failure m_bInitFailed is set, and DllMainHandler then refuses process attach.
 	/// </summary>
 	internal unsafe static ATL.CAtlModule* ConstructAtlModule(ATL.CAtlModule* self)
 	{
@@ -1545,11 +1545,11 @@ internal partial class Module1
 		*(int*)moduleData = 0;
 		*(int*)((long)self + 12L) = 0;
 		*(int*)((long)self + 8L) = 0;
-		kx = self;
+		_pAtlModule = self;
 		*(int*)((long)self + 40L) = 0;
 		if (CriticalSectionInit((ATL.CComCriticalSection*)((long)self + 16L)) < 0)
 		{
-			ky = true;
+			m_bInitFailed = true;
 		}
 		else
 		{
@@ -1612,7 +1612,7 @@ internal partial class Module1
 	{
 		if (dwReason == 1)
 		{
-			if (ky)
+			if (m_bInitFailed)
 			{
 				return 0;
 			}
@@ -2773,8 +2773,9 @@ internal partial class Module1
 	}
 
 	/// <summary>
-	/// 128 bytes hold 32 four-byte function pointers, which is the initial capacity stored in sp.
-	/// The begin pointer is stored encoded, and begin equals end because the list starts empty.
+	/// 128 bytes hold 32 four-byte function pointers, which is the initial capacity
+	/// stored in __exit_list_size. The begin pointer is stored encoded, and begin equals end because
+	/// the list starts empty.
 	/// </summary>
 	[global::System.Diagnostics.DebuggerStepThrough]
 	internal unsafe static int _initatexit_m()
@@ -2784,9 +2785,9 @@ internal partial class Module1
 		if (InitializeLockAndCheck() == flag2)
 		{
 			IntPtr intPtr = Marshal.AllocHGlobal(128);
-			sq = (delegate*<void>*)_encode_pointer(intPtr.ToPointer());
-			sr = sq;
-			sp = 32u;
+			__onexitbegin_m = (delegate*<void>*)_encode_pointer(intPtr.ToPointer());
+			__onexitend_m = __onexitbegin_m;
+			__exit_list_size = 32u;
 			result = 1;
 		}
 		return result;
