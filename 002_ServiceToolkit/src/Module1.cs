@@ -930,18 +930,18 @@ internal partial class Module1
 
 	internal unsafe static void DestroyServWindow(CServWindow* self)
 	{
-		DestroyWindowImpl((ATL.al*)self);
+		DestroyWindowImpl((ATL.CWindowImpl*)self);
 	}
 
-	internal unsafe static ATL.al* ConstructWindowImpl(ATL.al* self)
+	internal unsafe static ATL.CWindowImpl* ConstructWindowImpl(ATL.CWindowImpl* self)
 	{
-		ConstructWindowImplBase((ATL.ck*)self);
+		ConstructWindowImplBase((ATL.CWindowImplBaseT*)self);
 		return self;
 	}
 
-	internal unsafe static void DestroyWindowImpl(ATL.al* self)
+	internal unsafe static void DestroyWindowImpl(ATL.CWindowImpl* self)
 	{
-		DestroyWindowImplRoot((ATL.dn*)self);
+		DestroyWindowImplRoot((ATL.CWindowImplRoot*)self);
 	}
 
 	/// <summary>
@@ -1089,7 +1089,7 @@ internal partial class Module1
 		return CreateInstance(0, riid, ppv);
 	}
 
-	internal unsafe static uint ComObjectAddRef(ATL.ax* self)
+	internal unsafe static uint ComObjectAddRef(ATL.CComObject* self)
 	{
 		return (uint)InterlockedIncrement((int*)((long)self + 4L));
 	}
@@ -1098,7 +1098,7 @@ internal partial class Module1
 	/// The object frees itself when the count reaches 0. The count is returned from the local copy
 	/// because self is gone by then.
 	/// </summary>
-	internal unsafe static uint ComObjectRelease(ATL.ax* self)
+	internal unsafe static uint ComObjectRelease(ATL.CComObject* self)
 	{
 		uint num = (uint)InterlockedDecrement((int*)((long)self + 4L));
 		if (num == 0 && self != null)
@@ -1109,7 +1109,7 @@ internal partial class Module1
 		return num;
 	}
 
-	internal unsafe static ATL.ay* ConstructObjectRootWithLock(ATL.ay* self)
+	internal unsafe static ATL.CComObjectRootEx* ConstructObjectRootWithLock(ATL.CComObjectRootEx* self)
 	{
 		*(int*)self = 0;
 		ConstructAutoDeleteCriticalSection((ATL.CComAutoDeleteCriticalSection*)((long)self + 4L));
@@ -1147,7 +1147,7 @@ internal partial class Module1
 		*(int*)self = 0;
 	}
 
-	internal unsafe static void OnFinalMessage(ATL.ck* self, HWND__* hWnd)
+	internal unsafe static void OnFinalMessage(ATL.CWindowImplBaseT* self, HWND__* hWnd)
 	{
 	}
 
@@ -1167,7 +1167,7 @@ internal partial class Module1
 		return self;
 	}
 
-	internal unsafe static void DestroyObjectRootWithLock(ATL.ay* self)
+	internal unsafe static void DestroyObjectRootWithLock(ATL.CComObjectRootEx* self)
 	{
 		ATL.CComAutoDeleteCriticalSection* section = (ATL.CComAutoDeleteCriticalSection*)((long)self + 4L);
 		SafeDeleteCriticalSectionTerm((ATL.CComSafeDeleteCriticalSection*)section);
@@ -1223,7 +1223,7 @@ internal partial class Module1
 	/// <summary>
 	/// Leaves only if this guard still holds the section, so an unlock after an unlock is ignored.
 	/// </summary>
-	internal unsafe static void CritSecLockUnlock(ATL.bb* self)
+	internal unsafe static void CritSecLockUnlock(ATL.CComCritSecLock* self)
 	{
 		if (*((byte*)self + 4L) != 0)
 		{
@@ -1232,7 +1232,7 @@ internal partial class Module1
 		}
 	}
 
-	internal unsafe static int CritSecLockLock(ATL.bb* self)
+	internal unsafe static int CritSecLockLock(ATL.CComCritSecLock* self)
 	{
 		EnterCriticalSection((_RTL_CRITICAL_SECTION*)(*(int*)self));
 		*((sbyte*)self + 4L) = 1;
@@ -1288,9 +1288,9 @@ internal partial class Module1
 	/// stored in self. Callers get the address just past the header. A failed malloc returns null
 	/// and leaves the list unchanged.
 	/// </summary>
-	internal unsafe static void* SafeAllocate(ATL._ATL_SAFE_ALLOCA_IMPL.cr* self, uint nRequestedSize)
+	internal unsafe static void* SafeAllocate(ATL._ATL_SAFE_ALLOCA_IMPL.CAtlSafeAllocBufferManager* self, uint nRequestedSize)
 	{
-		ATL._ATL_SAFE_ALLOCA_IMPL.cr.CAtlSafeAllocBufferNode* ptr = (ATL._ATL_SAFE_ALLOCA_IMPL.cr.CAtlSafeAllocBufferNode*)malloc(AddOrThrow(nRequestedSize, 8u));
+		ATL._ATL_SAFE_ALLOCA_IMPL.CAtlSafeAllocBufferManager.CAtlSafeAllocBufferNode* ptr = (ATL._ATL_SAFE_ALLOCA_IMPL.CAtlSafeAllocBufferManager.CAtlSafeAllocBufferNode*)malloc(AddOrThrow(nRequestedSize, 8u));
 		if (ptr == null)
 		{
 			return null;
@@ -1319,18 +1319,18 @@ internal partial class Module1
 	}
 
 	[global::System.Runtime.CompilerServices.SpecialName]
-	internal unsafe static ATL.cs* AssignComPtr(ATL.cs* self, ATL.cs* lp)
+	internal unsafe static ATL.CComPtr* AssignComPtr(ATL.CComPtr* self, ATL.CComPtr* lp)
 	{
-		AssignComPtrBase((ATL.am*)self, *(int*)lp);
+		AssignComPtrBase((ATL.CComPtrBase*)self, *(int*)lp);
 		return self;
 	}
 
-	internal unsafe static void DestroyComPtr(ATL.cs* self)
+	internal unsafe static void DestroyComPtr(ATL.CComPtr* self)
 	{
-		ReleaseComPtr((ATL.am*)self);
+		ReleaseComPtr((ATL.CComPtrBase*)self);
 	}
 
-	internal unsafe static void DestroyComQIPtr(ATL.ct* self)
+	internal unsafe static void DestroyComQIPtr(ATL.CComQIPtr* self)
 	{
 		ReleaseComQIPtr((ATL.an*)self);
 	}
@@ -1427,7 +1427,7 @@ internal partial class Module1
 	/// doubles. Growth stops at 1073741823 elements so that count * 2 bytes still fits. On failure
 	/// it returns 0 and leaves the array unchanged.
 	/// </summary>
-	internal unsafe static int SimpleArrayAdd(ATL.cu* self, ushort* t)
+	internal unsafe static int SimpleArrayAdd(ATL.CSimpleArray* self, ushort* t)
 	{
 		int num = *(int*)((long)self + 4L);
 		int num2 = *(int*)((long)self + 8L);
@@ -1466,7 +1466,7 @@ internal partial class Module1
 		return 1;
 	}
 
-	internal unsafe static void SimpleArraySetAt(ATL.cu* self, int nIndex, ushort* t)
+	internal unsafe static void SimpleArraySetAt(ATL.CSimpleArray* self, int nIndex, ushort* t)
 	{
 		int num = nIndex * 2 + *(int*)self;
 		bool flag = false;
@@ -1528,7 +1528,7 @@ internal partial class Module1
 		return result;
 	}
 
-	internal unsafe static ATL.db* ConstructModuleDb(ATL.db* self)
+	internal unsafe static ATL.CAtlModuleT* ConstructAtlModuleT(ATL.CAtlModuleT* self)
 	{
 		ConstructAtlModule((ATL.CAtlModule*)self);
 		return self;
@@ -1564,7 +1564,7 @@ internal partial class Module1
 		return self;
 	}
 
-	internal unsafe static void DestroyModuleDb(ATL.db* self)
+	internal unsafe static void DestroyAtlModuleT(ATL.CAtlModuleT* self)
 	{
 		DestroyAtlModule((ATL.CAtlModule*)self);
 	}
@@ -1764,7 +1764,7 @@ internal partial class Module1
 		*(int*)self = 0;
 	}
 
-	internal unsafe static void DestroyWindowImplRoot(ATL.dn* self)
+	internal unsafe static void DestroyWindowImplRoot(ATL.CWindowImplRoot* self)
 	{
 		DestroyWndProcThunk((ATL.CWndProcThunk*)((long)self + 8L));
 	}

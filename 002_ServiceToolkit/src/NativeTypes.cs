@@ -73,25 +73,25 @@ namespace ATL
     internal struct _ATL_MODULE70 { }
     internal struct _ATL_OBJMAP_ENTRY30 { }
     internal struct _ATL_REGMAP_ENTRY { }
-    internal struct _ATL_SAFE_ALLOCA_IMPL { internal struct cr { internal struct CAtlSafeAllocBufferNode { } } }
+    internal struct _ATL_SAFE_ALLOCA_IMPL { internal struct CAtlSafeAllocBufferManager { internal struct CAtlSafeAllocBufferNode { } } }
     internal struct _ATL_WIN_MODULE70 { }
     internal struct _AtlCreateWndData { }
     internal struct _stdcallthunk { }
-    internal struct al { }
-    internal struct am { }
+    internal struct CWindowImpl { }
+    internal struct CComPtrBase { }
     internal struct an { }
-    internal struct ax { }
-    internal struct ay { }
+    internal struct CComObject { }
+    internal struct CComObjectRootEx { }
     internal struct az { }
-    internal struct bb { }
-    internal struct ck { }
+    internal struct CComCritSecLock { }
+    internal struct CWindowImplBaseT { }
     internal struct cl { }
     internal struct cp { }
-    internal struct cs { }
-    internal struct ct { }
-    internal struct cu { }
-    internal struct db { }
+    internal struct CComPtr { }
+    internal struct CComQIPtr { }
+    internal struct CSimpleArray { }
+    internal struct CAtlModuleT { }
     internal struct de { }
     internal struct df { }
-    internal struct dn { }
+    internal struct CWindowImplRoot { }
 }
