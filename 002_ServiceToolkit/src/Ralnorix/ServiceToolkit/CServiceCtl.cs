@@ -124,8 +124,6 @@ namespace Ralnorix.ServiceToolkit
             System.Threading.Monitor.Enter (this);
 					
             CWaitClass Wc = null;
-            int functionReturnValue = 0;
-
             try
             {       
                 Wc = new CWaitClass();
@@ -145,9 +143,7 @@ namespace Ralnorix.ServiceToolkit
                         
                 // The value returned is the CWaitClass sequence number from m_WaitThread, not a
                 // thread id from the operating system.
-                functionReturnValue = (int) Wc.m_WaitThread;
-            
-                return functionReturnValue;
+                return (int) Wc.m_WaitThread;
             }
             finally
             {
@@ -271,7 +267,7 @@ namespace Ralnorix.ServiceToolkit
                     sourcebstr = Marshal.StringToHGlobalAnsi (Source);
                     ptemp = (sbyte*) sourcebstr.ToPointer();
 					
-                    hModule = Module1.RegisterEventSourceA ((void*)0, ptemp);
+                    hModule = Module1.RegisterEventSourceA (null, ptemp);
 					
                     // The ANSI copy of the source name is only needed for the registration call,
                     // so it is freed straight after.
@@ -310,12 +306,7 @@ namespace Ralnorix.ServiceToolkit
                             }
                         }
 
-                        void* _vp;
-                        {
-                            _vp = Module1.malloc ((uint)byteSize);
-                        }
-
-                        pStrings = ((sbyte**) _vp);
+                        pStrings = (sbyte**) Module1.malloc ((uint)byteSize);
                         i = 0;
                         while (i < lCount)
                         {
@@ -335,7 +326,7 @@ namespace Ralnorix.ServiceToolkit
                         dwdatalen = BinaryData.Length;
                     }
 					
-                    rc = Module1.ReportEventIn (hModule,  (UInt16) EventType, (UInt16) Category, (UInt32) EventId, (void*) 0, (UInt16) lCount, (UInt32) dwdatalen, pStrings, BinaryData);
+                    rc = Module1.ReportEventIn (hModule,  (UInt16) EventType, (UInt16) Category, (UInt32) EventId, null, (UInt16) lCount, (UInt32) dwdatalen, pStrings, BinaryData);
 										
                     if (rc == 0)
                     {
@@ -354,8 +345,7 @@ namespace Ralnorix.ServiceToolkit
                             Module1.GlobalFree (pStrings[i]);
                         }
 					
-                        sbyte* _arg = (sbyte*) pStrings;
-                        Module1.delete (_arg);
+                        Module1.delete (pStrings);
                     }
                     if (rc == 0)
                     {
