@@ -1,6 +1,7 @@
 using System;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
+using Ralnorix.ServiceToolkit;
 
 partial class frmSimulator : System.Windows.Forms.Form
 {
@@ -22,21 +23,18 @@ partial class frmSimulator : System.Windows.Forms.Form
 	
 	public unsafe void EnableControls()
 	{
-		uint controlsAccepted;
-		// Both values are read raw from fixed offsets past Module1._Module, so the offsets must
-		// match that block's layout.
-		uint currentState = (uint) (*((int *) ((int) Module1._Module + 1656)));
-		controlsAccepted = (uint) (*((int *) ((int) Module1._Module + 1660)));
+		uint currentState = (uint) Module1.GetServiceMode();
+		uint controlsAccepted = (uint) Module1.m_Controls;
 		// Pause and Continue start enabled on each call. Mask bit 2 controls both of them, bit 4
 		// controls Shutdown, and Stop is never disabled.
 		cmdPause.Enabled = true;
 		cmdContinue.Enabled = true;
-		if ((controlsAccepted & 2) == 0)
+		if ((controlsAccepted & (uint) ServiceControls.svcPauseAndContinue) == 0)
 		{
 			cmdPause.Enabled = false;
 			cmdContinue.Enabled = false;
 		}
-		if ((controlsAccepted & 4) == 0)
+		if ((controlsAccepted & (uint) ServiceControls.svcShutdown) == 0)
 		{
 			cmdShutdown.Enabled = false;
 		}

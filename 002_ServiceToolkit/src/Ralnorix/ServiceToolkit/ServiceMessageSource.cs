@@ -24,9 +24,7 @@ namespace Ralnorix.ServiceToolkit
                 Module1.m_MessageSources.Add(this);
             }
 			m_MessageQueue = new Queue();
-			// A tick value of 0 is DateTime.MinValue.
-			DateTime expiration = new DateTime(0);
-			m_Expiration = expiration;
+			m_Expiration = DateTime.MinValue;
 			m_WaitEvent = new ManualResetEvent(false);
 		}
 
@@ -81,7 +79,7 @@ namespace Ralnorix.ServiceToolkit
 				}
 
 
-				object msg = (object)(msgQueue.Dequeue());
+				object msg = msgQueue.Dequeue();
 
 				// The signal stays set until the last message has been taken, so waiters wake only
 				// while work is queued.
