@@ -89,7 +89,7 @@ namespace lanviLor
             #endregion
             #region Parse the StartupParameters
             // Set to true in the catch block to skip enabling the watcher below.
-            Boolean fileWatchIsActive = false;
+            Boolean pathIsInvalid = false;
             try
             {
                 if (!String.IsNullOrEmpty(ControlObject.StartupParameters))
@@ -112,11 +112,11 @@ namespace lanviLor
                 // There is no queue yet, so this goes through the temporary-queue path of
                 // PostMessageQueue.
                 m_FileWatch.PostMessageQueue("FileWatch Service Error occurred", "File watching will not be enabled. Exception is: " + ex.ToString());
-                fileWatchIsActive = true;
+                pathIsInvalid = true;
             }
             #endregion
             // The queue is created and watching begins only when a valid path was set.
-            if (!fileWatchIsActive)
+            if (!pathIsInvalid)
                 m_FileWatch.EnableFileWatch = true;
 
             return 0;
