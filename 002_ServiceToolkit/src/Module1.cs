@@ -1368,8 +1368,7 @@ internal partial class Module1
 		}
 		else
 		{
-			uint num = lastError;
-			result = ((num & 0xFFFFu) | 0x80070000u);
+			result = ((lastError & 0xFFFFu) | 0x80070000u);
 		}
 		return (int)result;
 	}
@@ -1416,8 +1415,7 @@ internal partial class Module1
 		}
 		else
 		{
-			uint num = dwStyle;
-			result = (int)num;
+			result = (int)dwStyle;
 		}
 		return (uint)result;
 	}
@@ -1860,8 +1858,7 @@ internal partial class Module1
 		}
 		else
 		{
-			uint num = nError;
-			result = ((num & 0xFFFFu) | 0x80070000u);
+			result = ((nError & 0xFFFFu) | 0x80070000u);
 		}
 		return (int)result;
 	}
@@ -2780,9 +2777,8 @@ internal partial class Module1
 	[global::System.Diagnostics.DebuggerStepThrough]
 	internal unsafe static int _initatexit_m()
 	{
-		bool flag2 = true;
 		int result = 0;
-		if (InitializeLockAndCheck() == flag2)
+		if (InitializeLockAndCheck())
 		{
 			IntPtr intPtr = Marshal.AllocHGlobal(128);
 			__onexitbegin_m = (delegate*<void>*)_encode_pointer(intPtr.ToPointer());
@@ -2800,8 +2796,7 @@ internal partial class Module1
 	[global::System.Diagnostics.DebuggerStepThrough]
 	internal unsafe static int _initatexit_app_domain()
 	{
-		bool flag = true;
-		if (InitializeLockAndCheck() == flag)
+		if (InitializeLockAndCheck())
 		{
 			IntPtr intPtr = Marshal.AllocHGlobal(128);
 			__onexitbegin_app_domain = (delegate*<void>*)_encode_pointer(intPtr.ToPointer());
