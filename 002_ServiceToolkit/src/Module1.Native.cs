@@ -13,7 +13,7 @@ internal partial class Module1
 	internal static unsafe ATL.CAtlModule* _pAtlModule;
 	internal static bool m_bInitFailed;
 	internal static unsafe sbyte* rl;
-	internal static int si;
+	internal static int domainCount;
 	internal static bool sf;
 	internal static bool sh;
 	internal static bool sl;

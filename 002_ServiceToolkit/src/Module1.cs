@@ -2491,18 +2491,15 @@ internal partial class Module1
 	[return: MarshalAs(UnmanagedType.U1)]
 	internal static bool NativeReasonAllowsInit()
 	{
-		int num = ((__native_dllmain_reason != uint.MaxValue) ? 1 : 0);
-		if ((byte)num == 0)
+		if (__native_dllmain_reason == uint.MaxValue)
 		{
 			return true;
 		}
-		num = ((__native_vcclrit_reason != uint.MaxValue) ? 1 : 0);
-		if ((byte)num != 0)
+		if (__native_vcclrit_reason != uint.MaxValue)
 		{
 			return true;
 		}
-		num = ((__native_dllmain_reason != 1 && __native_dllmain_reason != 0) ? 1 : 0);
-		return (byte)num != 0;
+		return __native_dllmain_reason != 1 && __native_dllmain_reason != 0;
 	}
 
 	/// <summary>
@@ -2597,10 +2594,10 @@ internal partial class Module1
 	internal static void DomainUnload(object source, EventArgs arguments)
 	{
 		// Exchange makes sure unload work runs once per domain, even if the event fires again.
-		// Only the last domain to leave (si reaches 0) runs aek.
+		// Only the last domain to leave (domainCount reaches 0) runs aek.
 		if (domainInitialized != 0 && Interlocked.Exchange(ref domainUninitialized, 1) == 0)
 		{
-			bool flag = Interlocked.Decrement(ref si) == 0;
+			bool flag = Interlocked.Decrement(ref domainCount) == 0;
 			_app_exit_callback();
 			if (flag)
 			{
@@ -2615,7 +2612,7 @@ internal partial class Module1
 	{
 		try
 		{
-			bool flag = Interlocked.Decrement(ref si) == 0;
+			bool flag = Interlocked.Decrement(ref domainCount) == 0;
 			InvokeAppExitCallback();
 			if (flag)
 			{
@@ -2653,7 +2650,7 @@ internal partial class Module1
 			}
 			finally
 			{
-				Interlocked.Increment(ref si);
+				Interlocked.Increment(ref domainCount);
 				incremented = true;
 			}
 			aeh(self);
