@@ -170,7 +170,7 @@ internal partial class Module1
 		{
 		case 1u:
 		case 5u:
-			if ((accepted & (dwOpcode == 1u ? 1 : 4)) == 0)
+			if ((accepted & (int)(dwOpcode == 1u ? ServiceControls.svcStop : ServiceControls.svcShutdown)) == 0)
 			{
 				return 120u;
 			}
@@ -180,7 +180,7 @@ internal partial class Module1
 			new Thread(() => HandlerThreadFunc((void*)mainThread)).Start();
 			break;
 		case 2u:
-			if ((accepted & 2) == 0)
+			if ((accepted & (int)ServiceControls.svcPauseAndContinue) == 0)
 			{
 				return 120u;
 			}
@@ -190,7 +190,7 @@ internal partial class Module1
 			BroadcastServiceMessage(self, new SCMessage(SCMessageType.Pause));
 			break;
 		case 3u:
-			if ((accepted & 2) == 0)
+			if ((accepted & (int)ServiceControls.svcPauseAndContinue) == 0)
 			{
 				return 120u;
 			}
@@ -206,7 +206,7 @@ internal partial class Module1
 			}
 			break;
 		case 6u:
-			if ((accepted & 8) == 0)
+			if ((accepted & (int)ServiceControls.svcParamChange) == 0)
 			{
 				return 120u;
 			}
@@ -218,7 +218,7 @@ internal partial class Module1
 			BroadcastServiceMessage(self, new SCMessage(SCMessageType.DeviceEvent, eventType, eventData));
 			break;
 		case 12u:
-			if ((accepted & 0x20) == 0)
+			if ((accepted & (int)ServiceControls.svcHardwareProfile) == 0)
 			{
 				return 120u;
 			}
@@ -226,7 +226,7 @@ internal partial class Module1
 			BroadcastServiceMessage(self, new SCMessage(SCMessageType.HardwareProfileChange, eventType, eventData));
 			break;
 		case 13u:
-			if ((accepted & 0x40) == 0)
+			if ((accepted & (int)ServiceControls.svcPowerEvent) == 0)
 			{
 				return 120u;
 			}
